@@ -1,6 +1,5 @@
 Imports Obtaza.Connect.Franchise.PersistentObjects
 Imports System.Data.SqlClient
-Imports Xceed.Grid
 Imports System.Reflection
 Imports System.Collections.ObjectModel
 

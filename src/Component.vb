@@ -5,6 +5,7 @@ Imports System.IO
 Imports Obtaza.Windows.Forms
 
 Public Class Component
+    Inherits Obtaza.Connect.Franchise.Component
 
 #Region "Methods - PUblic Functions"
     Public Shared Function ImportMelrirelFiles(ByVal path As String, ByVal ediSupplier As EDISupplier) As SupplierInvoices

@@ -124,7 +124,7 @@ Public Class DTSStockManager2
                 Obtaza.Connect.Component.DataServer.Commit()
             Catch excep As Exception
                 Obtaza.Connect.Component.DataServer.Rollback()
-                Me.AddDTSException(New Obtaza.Connect.DTS.DTSException(incomingItem.SupplierCode, incomingItem.ItemCode & "-" & incomingItem.ItemDescription, excep))
+                Me.AddDTSException(New DTSException(incomingItem.SupplierCode, incomingItem.ItemCode & "-" & incomingItem.ItemDescription, excep))
                 RaiseStepErrorEvent(args, excep.Message)
             Finally
                 count += 1
@@ -592,7 +592,7 @@ Public Class DTSStockManager2
                                                     item.StockItem.NominalInfo, item.StockItem, item.FCInvoiceCreditLineID)
                 Obtaza.Connect.Component.DataServer.Commit()
             Catch excep As Exception
-                AddDTSException(New Obtaza.Connect.DTS.DTSException("N/A", "N/A", excep))
+                AddDTSException(New DTSException("N/A", "N/A", excep))
                 Obtaza.Connect.Component.DataServer.Rollback()
             Finally
                 count += 1
@@ -644,7 +644,7 @@ Public Class DTSStockManager2
 
                 TransferHubStockIn(itm, supplierCode)
             Catch excep As Exception
-                Me.AddDTSException(New Obtaza.Connect.DTS.DTSException(supplierCode, itm.ItemCode & "-" & itm.ItemDescription, excep))
+                Me.AddDTSException(New DTSException(supplierCode, itm.ItemCode & "-" & itm.ItemDescription, excep))
                 RaiseStepErrorEvent(args, excep.Message)
             Finally
                 count += 1

@@ -166,7 +166,7 @@ Public Class EDIFileImport
 
     Public Sub New(filename As String)
         _fileName = filename
-        _ediSupplier = GetEDISupplierFromFile(filename)
+        _ediSupplier = Component.GetEDISupplierFromFile(filename)
         ' Defaults the invoice number to the file name without its extension, so "12345.xml"
         ' gives "12345".
         _invoiceNumber = Path.GetFileNameWithoutExtension(filename)

@@ -125,7 +125,7 @@ Public Class ErrorAndWarningViewerForm
         supplierHeader = "Item Code"
         documentHeader = "Item BarCode"
 
-      Case Obtaza.Connect.Common.ManagerBase.ImportTypeEnumX.PriceHistory
+      Case ManagerBase.ImportTypeEnumX.PriceHistory
         supplierHeader = "Item Code"
         documentHeader = "Item BarCode"
 
