@@ -19,8 +19,8 @@ Module Program
             Console.Error.WriteLine("      ValidateInvoiceLinesIncorrectlyMapped | RunStockItemsCleanUp")
             Return 2
         End If
-        Obtaza.Connect.Component.OpenSession(args(0))
         Try
+            Obtaza.Connect.Component.OpenSession(args(0))
             RunJob(args(1), args.Skip(2).ToArray())
             Return 0
         Catch ex As Exception

@@ -109,16 +109,14 @@ Namespace Obtaza.Connect.Common
 
         Public Sub ShowColumn(ByVal fieldName As String, ByVal visibleIndex As Integer, ByVal caption As String, ByVal width As Integer)
             If Not HasColumn(fieldName) Then Throw New ArgumentException(String.Format("The grid has no column '{0}'.", fieldName), "fieldName")
-            Dim c As DataGridViewColumn = _view.Columns(fieldName)
-            c.HeaderText = caption
-            c.Width = width
-            ' Visible columns first, in the order asked for: the column is moved (Mono keeps DisplayIndex wrongly).
+            ' Visible columns first, in the order asked for. The column is put there anew: Mono keeps the
+            ' display order wrongly when DisplayIndex is set or a column is moved.
             Dim others As List(Of DataGridViewColumn) = VisibleColumns()
-            others.Remove(c)
-            _view.Columns.Remove(c)
+            others.Remove(_view.Columns(fieldName))
+            _view.Columns.Remove(fieldName)
+            Dim c As New DataGridViewTextBoxColumn With {.Name = fieldName, .HeaderText = caption, .Width = width, .SortMode = DataGridViewColumnSortMode.NotSortable}
             _view.Columns.Insert(others.Where(Function(x) _columns(x.Name).VisibleIndex <= visibleIndex).Count, c)
             _columns(fieldName).VisibleIndex = visibleIndex
-            c.Visible = True
             FillColumn(c)
         End Sub
 
@@ -158,7 +156,7 @@ Namespace Obtaza.Connect.Common
                     If p.CanRead AndAlso p.GetIndexParameters.Length = 0 AndAlso IsSimple(p.PropertyType) AndAlso Not _columns.ContainsKey(p.Name) Then
                         Dim c As New DataGridViewTextBoxColumn With {.Name = p.Name, .HeaderText = p.Name, .SortMode = DataGridViewColumnSortMode.NotSortable}
                         _view.Columns.Add(c)
-                        _columns(p.Name) = New Xceed.Grid.Column(c)
+                        _columns(p.Name) = New Xceed.Grid.Column(_view, p.Name)
                     End If
                 Next
             Next

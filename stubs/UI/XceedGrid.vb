@@ -40,15 +40,18 @@ Namespace Xceed.Grid
     ''' <summary>A column of the grid: one field of the bound items.</summary>
     Public Class Column
 
-        Private ReadOnly _column As DataGridViewColumn
+        Private ReadOnly _view As DataGridView
 
-        Friend Sub New(ByVal column As DataGridViewColumn)
-            _column = column
+        Friend Sub New(ByVal view As DataGridView, ByVal fieldName As String)
+            _view = view
+            Me.FieldName = fieldName
         End Sub
 
         Public ReadOnly Property FieldName As String
+
+        Private ReadOnly Property GridColumn As DataGridViewColumn
             Get
-                Return _column.Name
+                Return _view.Columns(FieldName)
             End Get
         End Property
 
@@ -58,22 +61,19 @@ Namespace Xceed.Grid
         ''' <summary>The width; a column that springs to fill the grid takes it as its least width.</summary>
         Public Property Width As Integer
             Get
-                Return _column.Width
+                Return GridColumn.Width
             End Get
             Set(ByVal value As Integer)
-                If _column.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill Then _column.MinimumWidth = Math.Max(2, value) Else _column.Width = value
+                If GridColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill Then GridColumn.MinimumWidth = Math.Max(2, value) Else GridColumn.Width = value
             End Set
         End Property
 
         ''' <summary>The width that shows the caption and every value in full.</summary>
         Public Function GetFittedWidth() As Integer
-            Dim font As Font = If(_column.DataGridView IsNot Nothing, _column.DataGridView.Font, Control.DefaultFont)
-            Dim widest As Integer = TextRenderer.MeasureText(_column.HeaderText, font).Width
-            If _column.DataGridView IsNot Nothing Then
-                For Each r As DataGridViewRow In _column.DataGridView.Rows
-                    widest = Math.Max(widest, TextRenderer.MeasureText(Convert.ToString(r.Cells(_column.Index).Value), font).Width)
-                Next
-            End If
+            Dim widest As Integer = TextRenderer.MeasureText(GridColumn.HeaderText, _view.Font).Width
+            For Each r As DataGridViewRow In _view.Rows
+                widest = Math.Max(widest, TextRenderer.MeasureText(Convert.ToString(r.Cells(GridColumn.Index).Value), _view.Font).Width)
+            Next
             Return widest + 8
         End Function
 
