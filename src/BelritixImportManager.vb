@@ -236,7 +236,7 @@ Public Class BelritixImportManager
                 ' ItemBarcode stored below is the shortened value.
                 If row(Belritix_DBarcode).ToString.Trim.StartsWith("0") Then row(Belritix_DBarcode) = row(Belritix_DBarcode).ToString().Substring(1)
                 If row(Belritix_RetailBarcode).ToString.Trim.StartsWith("0") Then row(Belritix_RetailBarcode) = row(Belritix_RetailBarcode).ToString.Substring(1)
-                Dim oStockItem As StockItem = CreateStockItemObject(row, CType(row(Belritix_DBarcode), String), CType(row(Belritix_RetailBarcode), String), CType(row(Belritix_DProductCode), String), CType(row(Belritix_DProductDescription), String), CType(row(Belritix_SSupplierCode), String), CType(row(Belritix_SDocumentNo), String), newSourceItem)
+                Dim oStockItem As StockItem = CreateStockItemObject(row, CType(row(Belritix_DBarcode), String), CType(row(Belritix_RetailBarcode), String), CType(row(Belritix_DProductCode), String), CType(row(Belritix_DProductDescription), String), oInvoice.FCSupplierCode, oInvoice.DocumentNumber, newSourceItem)
                 If oStockItem IsNot Nothing Then
                     .FCStockItemID = oStockItem.FCStockItemID
                     If oStockItem.NominalInfo IsNot Nothing Then .NominalCode = oStockItem.NominalInfo.NominalCode

@@ -114,13 +114,13 @@ Public Class MelrirelImportManager
         Me._fileName_Lines = Me._fileName_Header.Replace(FILE_PREF_H, FILE_PREF_D)
 
         Me._fileHeaders = New MelrirelFileLineParsers(Me.FileName_Header)
-        Me._fileLines = New MelrirelFileLineParsers(Me.FileName_Lines)
 
         If Not IO.File.Exists(Me.FileName_Lines) Then
             Me.AddDTSException(New DTSException(Obtaza.Connect.Franchise.Component.ActiveCompany.EDIBWGSupplierCode, Me._fileName_Lines, "File containing line details could not be found!"))
 
             Return False
         End If
+        Me._fileLines = New MelrirelFileLineParsers(Me.FileName_Lines)
 
 
         For Each fileHeader As MelrirelFileLineParser In Me._fileHeaders

@@ -241,6 +241,12 @@ Public Class VALVIDORDeliveryFileImportManager
                 End If
             End If
 
+            objLine.ModifiedBy = SecurityToken.Identity.Name
+            objLine.ModifiedDate = Date.Now
+            objLine.LoginName = SecurityToken.Identity.Name
+
+            objLine.Update()
+
             ' A confirmation entry is raised only for items created during this import, not
             ' for items that already existed.
             If newItem Then
@@ -252,12 +258,6 @@ Public Class VALVIDORDeliveryFileImportManager
                                 String.Empty,
                                 objLine.FCPurchaseOrderLineID)
             End If
-
-            objLine.ModifiedBy = SecurityToken.Identity.Name
-            objLine.ModifiedDate = Date.Now
-            objLine.LoginName = SecurityToken.Identity.Name
-
-            objLine.Update()
 
         Next
 
