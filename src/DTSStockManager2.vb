@@ -130,7 +130,7 @@ Public Class DTSStockManager2
                 count += 1
                 ' Progress is reported every 100 items, so totals under 100 show no
                 ' intermediate progress.
-                If count Mod 100 = 0 Then RaiseStepProcessEvent(args, totCount, count)
+                If count Mod 100 = 0 Then RaiseStepProcessEvent(args, count, totCount)
             End Try
         Next
     End Sub
@@ -303,7 +303,7 @@ Public Class DTSStockManager2
                 End If
                 count += 1
                 ' Progress counts old items, not barcodes, and is reported every 25 items.
-                If count Mod 25 = 0 Then RaiseStepProcessEvent(args, totCount, count)
+                If count Mod 25 = 0 Then RaiseStepProcessEvent(args, count, totCount)
             Next
         End While
     End Sub
@@ -596,7 +596,7 @@ Public Class DTSStockManager2
                 Obtaza.Connect.Component.DataServer.Rollback()
             Finally
                 count += 1
-                If count Mod 25 = 0 Then RaiseStepProcessEvent(args, totCount, count)
+                If count Mod 25 = 0 Then RaiseStepProcessEvent(args, count, totCount)
             End Try
         Next
     End Sub
@@ -650,7 +650,7 @@ Public Class DTSStockManager2
                 count += 1
                 If count Mod 100 = 0 Then
                     ' The total here is the full hub item count from GetAllItems.
-                    RaiseStepProcessEvent(args, items.Count, count)
+                    RaiseStepProcessEvent(args, count, items.Count)
                 End If
             End Try
         Next

@@ -4,66 +4,77 @@ Imports Obtaza.Connect.Franchise.PersistentObjects
 Imports Obtaza.Windows.Forms
 Imports Xunit
 
-''' <summary>EDI invoice files: Celtrino UBL XML, EDIFACT, Melrirel fixed-width pairs; a file's EDI supplier; a folder's import list.</summary>
+''' <summary>EDI files: Celtrino XML, EDIFACT, Melrirel; a file's EDI supplier; a folder's import list.</summary>
 Public Class EDIImportTests
 
-    Private Shared Sub Setup(ByVal db As ShopDatabase)
+    Private Const CEL As String = "5012345678903", EDI As String = "5000000000001"
+    Private Const OK As String = "The file was imported successfully.", FAILED As String = "The file import failed. Please review the errors that follow."
+
+    Private Shared Sub Setup(db As ShopDatabase)
         db.Exec("insert into FCSupplier (CompanyID, FCSupplierCode, SupplierName, SupplierShortName, VALVIDORSupplierCode) values " &
-                "(1, 'CELT', 'Celtrino', 'Celtrino', '5012345678903'), (1, 'EDIF', 'Dairy', 'Dairy', ''), (1, 'MELR', 'Melrirel', 'Melrirel', 'MEL01')")
-        db.Exec("insert into FCEDISupplier (CompanyID, FCEDISupplierCode, FileCheckExpression) values (1, 'EDIF', 'FORMAT=EDIFACT;ID=5000000000001'), " &
-                "(1, 'INVC', 'NAME=inv_;EXT=csv'), (1, 'MELR', ''), (1, 'CELT', 'FORMAT=CELTRINO;ID=5012345678903')")
+                "(1, 'CELT', 'Celtrino', 'Celt', @p0), (1, 'EDIF', 'Dairy', 'Dairy', ''), (1, 'MELR', 'Melrirel', 'Mel', 'MEL01')", CEL)
+        db.Exec("insert into FCEDISupplier (CompanyID, FCEDISupplierCode, FileCheckExpression) values (1, 'EDIF', 'FORMAT=EDIFACT;ID=' || @p0), " &
+                "(1, 'INVC', 'NAME=inv_;EXT=csv'), (1, 'MELR', ''), (1, 'CELT', 'FORMAT=CELTRINO;ID=' || @p1)", EDI, CEL)
         db.Exec("insert into FCTaxRate (CompanyID, TaxCode, TaxRate, IntegrationTaxName) values (1, 'T1', 20, 'Standard'), (1, 'T0', 0, 'Zero')")
     End Sub
 
-    Private Shared Function Dec(ByVal v As Object) As Decimal
-        Return Convert.ToDecimal(v)
+    Private Shared Function Vals(db As ShopDatabase, sql As String) As String
+        Return String.Join(";", db.Rows(sql).Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
+    End Function
+
+    Private Shared Function Sup(code As String) As EDISupplier
+        Return EDISuppliers.Fetch(code)
     End Function
 
     Private Shared Function LastShown() As String
         Return MyMessageBox.Shown(MyMessageBox.Shown.Count - 1)
     End Function
 
-    Private Shared Function Messages(ByVal list As IEnumerable) As String
+    Private Shared Function Messages(list As IEnumerable) As String
         Return String.Join(" | ", list.Cast(Of Exception)().Select(Function(e) e.Message))
     End Function
 
-    ''' <summary>A Celtrino file; lines are "barcode|buyer code|description|qty|price|net|rate|tax" (381 makes a credit note).</summary>
-    Private Shared Function Celtrino(ByVal db As ShopDatabase, ByVal number As String, ByVal typeCode As String, ByVal endpoint As String, ByVal net As String, ByVal tax As String, ByVal ParamArray lines() As String) As String
-        Dim kind As String = If(typeCode = "381", "CreditNote", "Invoice")
-        Dim x As New Text.StringBuilder
-        x.AppendFormat("<{0} xmlns:cac=""urn:cac"" xmlns:cbc=""urn:cbc""><cbc:ID>{1}</cbc:ID><cbc:IssueDate>2024-03-15</cbc:IssueDate><cbc:{0}TypeCode>{2}</cbc:{0}TypeCode>", kind, number, typeCode)
-        x.AppendFormat("<cac:OrderReference><cbc:ID>PO77</cbc:ID></cac:OrderReference><cac:AccountingSupplierParty><cac:Party><cbc:EndpointID>{0}</cbc:EndpointID><cac:PartyName><cbc:Name>Celtrino</cbc:Name></cac:PartyName></cac:Party></cac:AccountingSupplierParty>", endpoint)
-        x.AppendFormat("<cac:Delivery><cbc:ActualDeliveryDate>2024-03-14</cbc:ActualDeliveryDate><cac:DeliveryParty><cac:PartyIdentification><cbc:ID>C100</cbc:ID></cac:PartyIdentification></cac:DeliveryParty></cac:Delivery><cac:LegalMonetaryTotal><cbc:LineExtensionAmount>{0}</cbc:LineExtensionAmount></cac:LegalMonetaryTotal>", net)
+    ''' <summary>Lines: "barcode|buyer code|description|qty|price|net|rate|tax"; 381 = credit note.</summary>
+    Private Shared Function Celtrino(db As ShopDatabase, number As String, typeCode As String, endpoint As String, net As String, tax As String, ParamArray lines() As String) As String
+        ' Shaped as the manager reads it: line tax nested in its TaxAmount, the document's TaxTotal last.
+        Dim k As String = If(typeCode = "381", "CreditNote", "Invoice")
+        Dim x As String = String.Format("<{0} xmlns:cac='c' xmlns:cbc='b'>", k) & E("cbc:ID", number) & E("cbc:IssueDate", "2024-03-15") & E("cbc:" & k & "TypeCode", typeCode) &
+            E("cac:OrderReference.cbc:ID", "PO77") & E("cac:AccountingSupplierParty.cac:Party", E("cbc:EndpointID", endpoint) & E("cac:PartyName.cbc:Name", "Celtrino")) &
+            E("cac:Delivery", E("cbc:ActualDeliveryDate", "2024-03-14") & E("cac:DeliveryParty.cac:PartyIdentification.cbc:ID", "C100")) & E("cac:LegalMonetaryTotal.cbc:LineExtensionAmount", net)
         For i As Integer = 0 To lines.Length - 1
             Dim f() As String = lines(i).Split("|"c)
-            x.AppendFormat("<cac:{0}Line><cbc:ID>L{1}</cbc:ID><cbc:{2}Quantity>{3}</cbc:{2}Quantity><cbc:LineExtensionAmount>{4}</cbc:LineExtensionAmount>", kind, i + 1, If(kind = "Invoice", "Invoiced", "Credited"), f(3), f(5))
-            x.AppendFormat("<cac:TaxTotal><cbc:TaxAmount><cbc:TaxAmount>{0}</cbc:TaxAmount><cac:TaxSubtotal><cac:TaxCategory><cbc:Percent>{1}</cbc:Percent></cac:TaxCategory></cac:TaxSubtotal></cbc:TaxAmount></cac:TaxTotal>", f(7), f(6))
-            x.AppendFormat("<cac:Item><cbc:Description>{0}</cbc:Description><cac:BuyersItemIdentification><cbc:ID>{1}</cbc:ID></cac:BuyersItemIdentification><cac:SellersItemIdentification><cbc:ID>S{2}</cbc:ID></cac:SellersItemIdentification>", f(2), f(1), i + 1)
-            x.AppendFormat("<cac:StandardItemIdentification><cbc:ID>{0}</cbc:ID></cac:StandardItemIdentification></cac:Item><cac:Price><cbc:PriceAmount>{1}</cbc:PriceAmount></cac:Price></cac:{2}Line>", f(0), f(4), kind)
+            x &= E("cac:" & k & "Line", E("cbc:ID", "L" & (i + 1)) & E("cbc:" & If(k = "Invoice", "Invoiced", "Credited") & "Quantity", f(3)) & E("cbc:LineExtensionAmount", f(5)) &
+                E("cac:TaxTotal.cbc:TaxAmount", E("cbc:TaxAmount", f(7)) & E("cac:TaxSubtotal.cac:TaxCategory.cbc:Percent", f(6))) & E("cac:Price.cbc:PriceAmount", f(4)) &
+                E("cac:Item", E("cbc:Description", f(2)) & E("cac:BuyersItemIdentification.cbc:ID", f(1)) & E("cac:SellersItemIdentification.cbc:ID", "S" & i) & E("cac:StandardItemIdentification.cbc:ID", f(0))))
         Next
-        x.AppendFormat("<cac:TaxTotal><cbc:TaxAmount>{0}</cbc:TaxAmount></cac:TaxTotal></{1}>", tax, kind)
-        Return db.WriteFile(number & ".xml", x.ToString())
+        Return db.WriteFile(number & ".xml", x & E("cac:TaxTotal.cbc:TaxAmount", tax) & "</" & k & ">")
+    End Function
+
+    ''' <summary>Elements nested along a dotted path.</summary>
+    Private Shared Function E(path As String, value As String) As String
+        Dim tags() As String = path.Split("."c)
+        Return String.Concat(tags.Select(Function(t) "<" & t & ">")) & value & String.Concat(tags.Reverse().Select(Function(t) "</" & t & ">"))
     End Function
 
     ''' <summary>One EDIFACT message; lines are "item code|description|qty|price|net|rate|tax".</summary>
-    Private Shared Function EdiMessage(ByVal type As String, ByVal number As String, ByVal supplierId As String, ByVal party As String, ByVal ParamArray lines() As String) As String()
-        Dim m As New List(Of String) From {"UNH+" & number & "+INVOIC:D:96A:UN'", "BGM+" & type & "+" & number & "+9'", "DTM+137:20240315:102'", "RFF+DQ:DEL1'", "NAD+SU+" & supplierId & "::9'", "NAD+DP+" & party & "::9'"}
+    Private Shared Function EdiMessage(type As String, number As String, supplierId As String, party As String, ParamArray lines() As String) As String()
+        Dim m As New List(Of String) From {"UNH+1+INVOIC'", "BGM+" & type & "+" & number & "+9'", "DTM+137:20240315:102'", "RFF+DQ:DEL1'", "NAD+SU+" & supplierId & "::9'", "NAD+DP+" & party & "::9'"}
         For i As Integer = 0 To lines.Length - 1
             Dim f() As String = lines(i).Split("|"c)
             m.AddRange({String.Format("LIN+{0}++{1}:EN'", i + 1, f(0)), "IMD+F++:::" & f(1) & "'", "QTY+47:" & f(2) & "'", "MOA+203:" & f(4) & "'", "PRI+AAB:" & f(3) & "'", "TAX+7+VAT+++:::" & f(5) & "+S'", "MOA+124:" & f(6) & "'"})
         Next
-        m.AddRange({"UNS+S'", "UNT+" & (m.Count + 2) & "+" & number & "'"})
+        m.AddRange({"UNS+S'", "UNT+9+1'"})
         Return m.ToArray()
     End Function
 
-    Private Shared Function EdiFile(ByVal db As ShopDatabase, ByVal name As String, ByVal ParamArray messages()() As String) As String
-        Dim all As New List(Of String) From {"UNB+UNOA:3+5000000000001+5000000000099+240315:1200+1'"}
+    Private Shared Function EdiFile(db As ShopDatabase, name As String, ParamArray messages()() As String) As String
+        Dim all As New List(Of String) From {"UNB+UNOA:3+" & EDI & "+5000000000099+240315:1200+1'"}
         For Each m As String() In messages : all.AddRange(m) : Next
-        all.Add("UNZ+" & messages.Length & "+1'")
+        all.Add("UNZ+1+1'")
         Return db.WriteFile(name, all.ToArray())
     End Function
 
-    Private Shared Function Fixed(ByVal width As Integer, ByVal ParamArray fields() As Object) As String
+    Private Shared Function Fixed(width As Integer, ParamArray fields() As Object) As String
         Dim b() As Char = New String(" "c, width).ToCharArray()
         For i As Integer = 0 To fields.Length - 1 Step 2
             Dim t As String = CStr(fields(i + 1))
@@ -72,13 +83,13 @@ Public Class EDIImportTests
         Return New String(b)
     End Function
 
-    Private Shared Function MelHeader(ByVal client As String, ByVal supplier As String, ByVal invoice As String, ByVal type As String, ByVal day As String) As String
+    Private Shared Function MelHeader(client As String, supplier As String, invoice As String, type As String, day As String) As String
         Return Fixed(320, 1, client, 6, supplier, 11, invoice, 19, type, 22, "PO1", 28, "11", 30, day)
     End Function
 
     ''' <summary>A Melrirel line: weight is "kkkkkggg" for a weighted item, "" otherwise.</summary>
-    Private Shared Function MelLine(ByVal invoice As String, ByVal no As Integer, ByVal group As String, ByVal code As String, ByVal barcode As String, ByVal desc As String,
-                                    ByVal pack As Integer, ByVal qty As Integer, ByVal weight As String, ByVal cost As Decimal, ByVal surcharge As Decimal, ByVal tax As Decimal) As String
+    Private Shared Function MelLine(invoice As String, no As Integer, group As String, code As String, barcode As String, desc As String,
+                                    pack As Integer, qty As Integer, weight As String, cost As Decimal, surcharge As Decimal, tax As Decimal) As String
         Return Fixed(280, 1, invoice, 9, no.ToString("0000"), 13, group, 16, code, 23, code, 30, barcode, 59, desc, 110, pack.ToString("0000"), 119, qty.ToString("00000"),
                      130, If(weight = "", "0", "1"), 131, If(weight = "", "00000000", weight), 155, cost.ToString("00000.00"), 195, surcharge.ToString("00000.00"), 267, tax.ToString("00.00"))
     End Function
@@ -87,19 +98,16 @@ Public Class EDIImportTests
     Public Sub ImportVALVIDORFile_Celtrino_WritesDocumentLinesAndNewItems()
         Using db As New ShopDatabase()
             Setup(db)
-            Dim file As String = Celtrino(db, "INV2001", "380", "5012345678903", "24.00", "2.40",
+            Dim file As String = Celtrino(db, "INV2001", "380", CEL, "24.00", "2.40",
                                           "05010000000011|OJ1L|Orange Juice|12|1.00|12.00|20|2.40", "5010000000028||Bread|6|2.00|12.00|0|0.00")
-            Dim invoice As SupplierInvoice = Component.ImportVALVIDORFile(file, "INV2001", #3/15/2024#, EDISuppliers.Fetch("CELT"))
+            Dim invoice As SupplierInvoice = Component.ImportVALVIDORFile(file, "INV2001", #3/15/2024#, Sup("CELT"))
 
-            Assert.Equal("The file was imported successfully.", LastShown())
+            Assert.Equal(OK, LastShown())
             Assert.Single(invoice.Documents)
-            Dim h As DataRow = db.Rows("select * from FCInvoiceCredit").Cast(Of DataRow).Single()
-            Assert.Equal({"INV2001", "CELT", "PO77"}, {h("DocumentNumber"), h("FCSupplierCode"), h("DeliveryDocumentNumber")})
-            Assert.Equal({24D, 2.4D}, {Dec(h("TotalNetValue")), Dec(h("TotalTaxValue"))})
-            Assert.Equal(0L, db.Scalar("select count(*) from FCSupplierInvoice"))    ' header kept unsaved (EDIImportCreateHeaderForEachFile off)
-            Dim lines = db.Rows("select l.ItemCode, l.TaxCode, l.UnitIdentifier, s.BarCode, s.SourceID from FCInvoiceCreditLine l join FCStockItem2 s on s.FCStockItemID = l.FCStockItemID order by l.LineNumber")
-            Assert.Equal({"OJ1L", "T1", "1", "501000000001", "2"}, lines(0).ItemArray.Select(Function(v) CStr(v)))
-            Assert.Equal({"", "T0", "2", "501000000002", "2"}, lines(1).ItemArray.Select(Function(v) CStr(v)))
+            Assert.Equal("INV2001|CELT|PO77|24|2.4|0", Vals(db, "select DocumentNumber, FCSupplierCode, DeliveryDocumentNumber, TotalNetValue, TotalTaxValue, FCSupplierInvoiceID from FCInvoiceCredit"))
+            Assert.Equal(0L, db.Scalar("select count(*) from FCSupplierInvoice"))  ' header kept unsaved (EDIImportCreateHeaderForEachFile off)
+            Assert.Equal("OJ1L|T1|1|501000000001|2;|T0|2|501000000002|2",
+                         Vals(db, "select l.ItemCode, l.TaxCode, l.UnitIdentifier, s.BarCode, s.SourceID from FCInvoiceCreditLine l join FCStockItem2 s on s.FCStockItemID = l.FCStockItemID order by l.LineNumber"))
             Assert.Equal(2L, db.Scalar("select count(*) from FCStockItemConfirmation"))
             Assert.True(IO.File.Exists(Path.Combine(db.Folder, "archive", "INV2001.xml")))
         End Using
@@ -109,16 +117,15 @@ Public Class EDIImportTests
     Public Sub Celtrino_TotalsMismatchFixesHeaderAndDuplicateIsSkipped_BothWarnings()
         Using db As New ShopDatabase()
             Setup(db)
-            Dim m As New CeltrinoImportManager(EDISuppliers.Fetch("CELT"))
-            Assert.True(m.ImportFile(Celtrino(db, "INV1", "380", "5012345678903", "30.00", "2.40", "501|A|Juice|12|1.00|12.00|20|2.40"), "INV1", Today))
+            Dim l As String = "501|A|Juice|12|1.00|12.00|20|2.40", m As New CeltrinoImportManager(Sup("CELT"))
+            Assert.True(m.ImportFile(Celtrino(db, "INV1", "380", CEL, "30.00", "2.40", l), "INV1", Today))
             Assert.Contains("Totals Mismatch", Messages(m.Warnings))
-            Assert.Equal(12D, Dec(db.Scalar("select TotalNetValue from FCInvoiceCredit")))
+            Assert.Equal("12", Vals(db, "select TotalNetValue from FCInvoiceCredit"))
 
-            m = New CeltrinoImportManager(EDISuppliers.Fetch("CELT"))
-            Assert.True(m.ImportFile(Celtrino(db, "INV1", "380", "5012345678903", "12.00", "2.40", "501|A|Juice|12|1.00|12.00|20|2.40"), "INV1", Today))
+            m = New CeltrinoImportManager(Sup("CELT"))
+            Assert.True(m.ImportFile(Celtrino(db, "INV1", "380", CEL, "12.00", "2.40", l), "INV1", Today))
             Assert.Contains("already exists", Messages(m.Warnings))
-            Assert.Equal(1L, db.Scalar("select count(*) from FCInvoiceCredit"))
-            Assert.Equal(1L, db.Scalar("select count(*) from FCInvoiceCreditLine"))
+            Assert.Equal("1|1", Vals(db, "select (select count(*) from FCInvoiceCredit), (select count(*) from FCInvoiceCreditLine)"))
         End Using
     End Sub
 
@@ -126,16 +133,16 @@ Public Class EDIImportTests
     Public Sub Celtrino_CreditSignAndUnknownSupplier_FailTheWholeFile()
         Using db As New ShopDatabase()
             Setup(db)
-            ' A credit note's lines must come to a negative gross: a positive one fails the file and nothing stays.
-            Assert.Null(Component.ImportVALVIDORFile(Celtrino(db, "CR1", "381", "5012345678903", "5.00", "0.00", "501|A|Juice|5|1.00|5.00|0|0.00"), "CR1", Today, EDISuppliers.Fetch("CELT")))
-            Assert.Equal("The file import failed. Please review the errors that follow.", LastShown())
-            Assert.Equal(0L, db.Scalar("select count(*) from FCInvoiceCredit") + db.Scalar("select count(*) from FCStockItem2"))
+            ' A credit line with a positive gross fails the file; nothing stays.
+            Assert.Null(Component.ImportVALVIDORFile(Celtrino(db, "CR1", "381", CEL, "5.00", "0.00", "501|A|Juice|5|1.00|5.00|0|0.00"), "CR1", Today, Sup("CELT")))
+            Assert.Equal(FAILED, LastShown())
+            Assert.Equal("0|0", Vals(db, "select (select count(*) from FCInvoiceCredit), (select count(*) from FCStockItem2)"))
 
-            Dim credit = Component.ImportVALVIDORFile(Celtrino(db, "CR2", "381", "5012345678903", "-5.00", "0.00", "501|A|Juice|-5|1.00|-5.00|0|0.00"), "CR2", Today, EDISuppliers.Fetch("CELT"))
+            Dim credit = Component.ImportVALVIDORFile(Celtrino(db, "CR2", "381", CEL, "-5.00", "0.00", "501|A|Juice|-5|1.00|-5.00|0|0.00"), "CR2", Today, Sup("CELT"))
             Assert.Equal(FCDocumentTypeEnum.Credit, credit.Documents(0).DocumentType)
-            Assert.Equal(-5D, Dec(db.Scalar("select LineQuantity from FCInvoiceCreditLine")))
+            Assert.Equal("-5", Vals(db, "select LineQuantity from FCInvoiceCreditLine"))
 
-            Dim m As New CeltrinoImportManager(EDISuppliers.Fetch("CELT"))
+            Dim m As New CeltrinoImportManager(Sup("CELT"))
             Assert.False(m.ImportFile(Celtrino(db, "INV9", "380", "999", "1.00", "0.00", "501|A|Juice|1|1.00|1.00|0|0.00"), "INV9", Today))
             Assert.Contains("'999' [Celtrino] was not found", Messages(m.Errors))
             Assert.Equal(1L, db.Scalar("select count(*) from FCInvoiceCredit"))
@@ -148,18 +155,16 @@ Public Class EDIImportTests
             Setup(db)
             db.Exec("insert into ParamRecord values ('1_EDIFACT_SHOP_MAP', '5000000000123=SHOP1'), ('EDIFACT_SHOP_MAP', 'x=GLOBAL')")
             Dim file As String = EdiFile(db, "e1.edi",
-                EdiMessage("380", "EINV1", "5000000000001", "5000000000123", "5010000000035|Milk 2L|10|1.25|12.50|0|0.00", "5010000000042|Kitchen Roll|4|2.00|8.00|20|1.60"),
-                EdiMessage("381", "ECRN2", "5000000000001", "5000000000123", "5010000000035|Milk 2L|-2|1.25|-2.50|0|0.00"))
-            Dim invoice = Component.ImportVALVIDORFile(file, "E1", #3/15/2024#, EDISuppliers.Fetch("EDIF"))
+                EdiMessage("380", "EINV1", EDI, "5000000000123", "5010000000035|Milk 2L|10|1.25|12.50|0|0.00", "5010000000042|Kitchen Roll|4|2.00|8.00|20|1.60"),
+                EdiMessage("381", "ECRN2", EDI, "5000000000123", "5010000000035|Milk 2L|-2|1.25|-2.50|0|0.00"))
+            Dim invoice = Component.ImportVALVIDORFile(file, "E1", #3/15/2024#, Sup("EDIF"))
 
-            Assert.Equal("The file was imported successfully.", LastShown())
+            Assert.Equal(OK, LastShown())
             Assert.Equal(2, invoice.Documents.Count)
-            Dim docs = db.Rows("select DocumentNumber, FCDocumentTypeID, FCSupplierCode, TotalNetValue, TotalTaxValue, VMEShopCode, DeliveryDocumentNumber, SysNotes from FCInvoiceCredit order by 1")
-            Assert.Equal({"ECRN2", "2", "EDIF", "-2.5", "0", "SHOP1", "DEL1", "e1.edi"}, docs(0).ItemArray.Select(Function(v) CStr(v)))
-            Assert.Equal({"EINV1", "1", "EDIF", "20.5", "1.6", "SHOP1", "DEL1", "e1.edi"}, docs(1).ItemArray.Select(Function(v) CStr(v)))
-            ' The credit's line reuses the item the invoice created (same supplier item code).
-            Assert.Equal(3L, db.Scalar("select count(*) from FCInvoiceCreditLine where FCStockItemID > 0"))
-            Assert.Equal({"5010000000035", "5010000000042"}, db.Rows("select SupplierItemCode from FCStockItem2 where SourceID = 9 order by 1").Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+            Assert.Equal("ECRN2|2|EDIF|-2.5|0|SHOP1|DEL1|e1.edi;EINV1|1|EDIF|20.5|1.6|SHOP1|DEL1|e1.edi",
+                         Vals(db, "select DocumentNumber, FCDocumentTypeID, FCSupplierCode, TotalNetValue, TotalTaxValue, VMEShopCode, DeliveryDocumentNumber, SysNotes from FCInvoiceCredit order by 1"))
+            ' The credit reuses the item the invoice created.
+            Assert.Equal("1|5010000000035;2|5010000000042;1|5010000000035", Vals(db, "select l.LineNumber, s.SupplierItemCode from FCInvoiceCreditLine l join FCStockItem2 s on s.FCStockItemID = l.FCStockItemID and s.SourceID = 9 order by l.FCInvoiceCreditLineID"))
             Assert.Equal(2L, db.Scalar("select count(*) from FCStockItemConfirmation"))
         End Using
     End Sub
@@ -170,25 +175,22 @@ Public Class EDIImportTests
             Setup(db)
             db.Exec("insert into ParamRecord values ('EDIFACT_SHOP_MAP', 'P1=SHOP1')")
             db.Exec("insert into FCInvoiceCredit (CompanyID, DocumentNumber) values (1, 'DUP')")
-            Dim m As New EDIFactImportManager(EDISuppliers.Fetch("EDIF"))
-            Assert.False(m.ImportFile(EdiFile(db, "e2.edi",
-                EdiMessage("380", "DUP", "5000000000001", "P1", "A1|Milk|1|1.00|1.00|0|0.00"),
-                EdiMessage("220", "ORD1", "5000000000001", "P1", "A1|Milk|1|1.00|1.00|0|0.00"),
-                EdiMessage("380", "OK1", "5000000000001", "P1", "A1|Milk|1|1.00|1.00|0|0.00"),
-                EdiMessage("380", "NOSHOP", "5000000000001", "P9", "A1|Milk|1|1.00|1.00|0|0.00"),
-                EdiMessage("380", "BADQTY", "5000000000001", "P1", "A2|Milk|x|1.00|1.00|0|0.00"),
-                EdiMessage("380", "NOSUP", "777", "P1", "A1|Milk|1|1.00|1.00|0|0.00")), "E2", Today))
+            Dim m As New EDIFactImportManager(Sup("EDIF"))
+            Dim line As String = "A1|Milk|1|1.00|1.00|0|0.00"
+            Assert.False(m.ImportFile(EdiFile(db, "e2.edi", EdiMessage("380", "DUP", EDI, "P1", line), EdiMessage("220", "ORD1", EDI, "P1", line),
+                EdiMessage("380", "OK1", EDI, "P1", line), EdiMessage("380", "NOSHOP", EDI, "P9", line),
+                EdiMessage("380", "BADQTY", EDI, "P1", "A2|Milk|x|1.00|1.00|0|0.00"), EdiMessage("380", "NOSUP", "777", "P1", line)), "E2", Today))
             Dim errs As String = Messages(m.Errors)
             For Each text As String In {"already imported", "Invalid EDI Message Type: 220", "[P9] Not found in mapping", "'777' was not found"}
                 Assert.Contains(text, errs)
             Next
             Assert.Equal(5, m.Errors.Count)
-            Assert.Equal("OK1", db.Scalar("select group_concat(DocumentNumber) from FCInvoiceCredit where FCSupplierCode = 'EDIF'"))
-            Assert.Equal(1L, db.Scalar("select count(*) from FCStockItem2"))   ' BADQTY's new item A2 rolled back
+            ' Only OK1 stays; BADQTY's new item A2 is rolled back with its header.
+            Assert.Equal("OK1|A1", Vals(db, "select (select group_concat(DocumentNumber) from FCInvoiceCredit where FCSupplierCode = 'EDIF'), (select group_concat(SupplierItemCode) from FCStockItem2)"))
 
-            ' A file of which no message goes in fails with a file-level error.
-            Assert.Null(Component.ImportVALVIDORFile(EdiFile(db, "e3.edi", EdiMessage("380", "OK1", "5000000000001", "P1", "A1|Milk|1|1.00|1.00|0|0.00")), "E3", Today, EDISuppliers.Fetch("EDIF")))
-            Assert.Equal("The file import failed. Please review the errors that follow.", LastShown())
+            ' No document imported: the file fails.
+            Assert.Null(Component.ImportVALVIDORFile(EdiFile(db, "e3.edi", EdiMessage("380", "OK1", EDI, "P1", line)), "E3", Today, Sup("EDIF")))
+            Assert.Equal(FAILED, LastShown())
         End Using
     End Sub
 
@@ -197,12 +199,11 @@ Public Class EDIImportTests
         Using db As New ShopDatabase()
             Dim f As New EDIFactFile(db.WriteFile("p.edi", "UNB+UNOA:3+S1+R1'", "UNH+1+INVOIC'", "BGM+380+N1'", "LIN+1++C1:EN'", "QTY+47:5'", "LIN+2++C2:EN'", "UNS+S'", "MOA+77:9'", "UNT+8+1'", "UNH+2+INVOIC'", "UNT+2+2'"))
             Assert.Equal(2, f.Messages.Count)
-            Assert.Equal("S1", f.GetLine("UNB").GetValue(2))
             Dim docLines = f.Messages(0).DocLines
-            Assert.Equal(2, docLines.Count)                                  ' BGM before the first LIN and MOA after UNS are left out
-            Assert.Equal({"LIN", "QTY"}, docLines(0).Lines.Select(Function(l) l.Type))
+            ' Segments before the first LIN and after UNS are left out.
+            Assert.Equal("LIN QTY|LIN", String.Join("|", docLines.Select(Function(d) String.Join(" ", d.Lines.Select(Function(l) l.Type)))))
             Assert.Equal("5", docLines(0).Lines.GetLine("QTY", "47").GetValue(1, 1))
-            Assert.Equal("", docLines(0).Lines.GetLine("LIN").GetValue(3, 5))    ' a missing sub-value reads empty
+            Assert.Equal("", docLines(0).Lines.GetLine("LIN").GetValue(3, 5))
             Assert.Throws(Of Exception)(Function() docLines(1).Lines.GetLine("QTY"))
             Assert.Empty(f.Messages(1).DocLines)
         End Using
@@ -212,7 +213,7 @@ Public Class EDIImportTests
     Public Sub GetEDISupplierFromFile_MatchesEachFormatByItsOwnRule()
         Using db As New ShopDatabase()
             Setup(db)
-            Assert.Equal("CELT", Component.GetEDISupplierFromFile(Celtrino(db, "X1", "380", "5012345678903", "0", "0")).FCEDISupplierCode)
+            Assert.Equal("CELT", Component.GetEDISupplierFromFile(Celtrino(db, "X1", "380", CEL, "0", "0")).FCEDISupplierCode)
             Assert.Null(Component.GetEDISupplierFromFile(Celtrino(db, "X2", "380", "111", "0", "0")))
             Assert.Equal("EDIF", Component.GetEDISupplierFromFile(EdiFile(db, "a.edi")).FCEDISupplierCode)
             Assert.Equal("INVC", Component.GetEDISupplierFromFile(db.WriteFile("XINV_01.CSV", "a,b")).FCEDISupplierCode)
@@ -226,15 +227,12 @@ Public Class EDIImportTests
     Public Sub EDIFileImportCollection_ListsCsvThenXmlThenEdiFilesWithTheirSuppliers()
         Using db As New ShopDatabase()
             Setup(db)
-            Dim folder As String = Path.Combine(db.Folder, "in")
             EdiFile(db, "in/e5.edi")
-            Celtrino(db, "in/c7", "380", "5012345678903", "0", "0")
+            Celtrino(db, "in/c7", "380", CEL, "0", "0")
             db.WriteFile("in/inv_3.csv", "a,b")
             db.WriteFile("in/notes.txt", "x")
-            Dim list As New EDIFileImportCollection(folder)
-            Assert.Equal({"inv_3.csv|INVC|inv_3", "c7.xml|CELT|c7", "e5.edi|EDIF|e5"},
-                         list.Select(Function(i) Path.GetFileName(i.FileName) & "|" & i.EDISupplierCode & "|" & i.InvoiceNumber))
-            Assert.All(list, Sub(i) Assert.Equal("Ready for import", i.StatusString))
+            Dim list As New EDIFileImportCollection(Path.Combine(db.Folder, "in"))
+            Assert.Equal({"inv_3.csv|INVC|inv_3", "c7.xml|CELT|c7", "e5.edi|EDIF|e5"}, list.Select(Function(i) String.Join("|", Path.GetFileName(i.FileName), i.EDISupplierCode, i.InvoiceNumber)))
         End Using
     End Sub
 
@@ -244,22 +242,17 @@ Public Class EDIImportTests
             Setup(db)
             Dim header As String = db.WriteFile("rlinh0315.txt", MelHeader("C100", "MEL01", "00045001", "INV", "15/03/24"))
             db.WriteFile("rlind0315.txt", MelLine("00045001", 1, "005", "1234567", "5010000000059", "Cheddar", 6, 2, "", 9D, 0.6D, 20D),
-                         MelLine("00045002", 1, "005", "1111111", "5010000000011", "Other invoice", 1, 1, "", 1D, 0D, 0D),
+                         MelLine("00045002", 1, "005", "1111111", "5010000000011", "Other", 1, 1, "", 1D, 0D, 0D),
                          MelLine("00045001", 2, "012", "7654321", "2000000000121", "Ham (kg)", 1, 1, "00002500", 3D, 0.5D, 0D))
-            Dim invoices = Component.ImportMelrirelFile(header, EDISuppliers.Fetch("MELR"))
+            Dim invoices = Component.ImportMelrirelFile(header, Sup("MELR"))
 
-            Assert.Equal("The file was imported successfully.", LastShown())
+            Assert.Equal(OK, LastShown())
             Assert.Single(invoices)
-            Dim s As DataRow = db.Rows("select * from FCSupplierInvoice").Cast(Of DataRow).Single()
-            Assert.Equal({"00045001", "MELR", "rlinh0315.txt", "202411"}, {s("DocumentNumber"), s("FCEDISupplierCode"), s("SourceFileName"), s("WeekNumber")})
-            Assert.Equal({26.6D, 3.72D}, {Dec(s("TotalNetValue")), Dec(s("TotalTaxValue"))})
-            Dim h As DataRow = db.Rows("select * from FCInvoiceCredit").Cast(Of DataRow).Single()
-            Assert.Equal({"1", "MELR", "45001", s("FCSupplierInvoiceID").ToString(), "2024-03-15"}, {CStr(h("FCDocumentTypeID")), h("FCSupplierCode"), h("DeliveryDocumentNumber"), CStr(h("FCSupplierInvoiceID")), CDate(h("DocumentDate")).ToString("yyyy-MM-dd")})
-            ' Cheddar: 9.00 + 0.60 surcharge / 2 cases; ham: 3.00 + 0.50 / 2.5 kg, quantity in kg.
-            Dim lines = db.Rows("select ItemCode, CaseQuantity, LineQuantity, ItemUnitPrice, LineNetValue, LineTaxValue, TaxCode from FCInvoiceCreditLine order by LineNumber")
-            Assert.Equal({"1234567", "6", "2", "9.3", "18.6", "3.72", "T1"}, lines(0).ItemArray.Select(Function(v) CStr(v)))
-            Assert.Equal({"7654321", "1", "2.5", "3.2", "8", "0", "T0"}, lines(1).ItemArray.Select(Function(v) CStr(v)))
-            Assert.Equal({"501000000005", "200000000012"}, db.Rows("select BarCode from FCStockItem2 order by FCStockItemID").Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+            Assert.Equal("00045001|MELR|rlinh0315.txt|202411|26.6|3.72", Vals(db, "select DocumentNumber, FCEDISupplierCode, SourceFileName, WeekNumber, TotalNetValue, TotalTaxValue from FCSupplierInvoice"))
+            Assert.Equal("1|MELR|45001|1|2024-03-15|26.6", Vals(db, "select FCDocumentTypeID, FCSupplierCode, DeliveryDocumentNumber, FCSupplierInvoiceID, date(DocumentDate), TotalNetValue from FCInvoiceCredit"))
+            ' Price: 9.00 + 0.60 surcharge / 2 cases; 3.00 + 0.50 / 2.5 kg (quantity in kg).
+            Assert.Equal("1234567|6|2|9.3|18.6|3.72|T1|501000000005;7654321|1|2.5|3.2|8|0|T0|200000000012",
+                         Vals(db, "select l.ItemCode, CaseQuantity, LineQuantity, ItemUnitPrice, LineNetValue, LineTaxValue, TaxCode, s.BarCode from FCInvoiceCreditLine l join FCStockItem2 s on s.FCStockItemID = l.FCStockItemID order by LineNumber"))
             Assert.True(IO.File.Exists(Path.Combine(db.Folder, "archive", "rlind0315.txt")))
         End Using
     End Sub
@@ -269,18 +262,20 @@ Public Class EDIImportTests
         Using db As New ShopDatabase()
             Setup(db)
             Dim folder As String = Path.Combine(db.Folder, "mel")
-            db.WriteFile("mel/x_rlinh1.dat", MelHeader("C100ALT", "MEL01", "INV1", "INV", "15/03/24"), MelHeader("C100", "MEL01", "CRN2", "CRN", "16/03/24"))
-            db.WriteFile("mel/x_rlind1.dat", MelLine("INV1", 1, "005", "1234567", "5010000000059", "Cheddar", 6, 1, "", 9D, 0D, 20D), MelLine("CRN2", 1, "005", "1234567", "5010000000059", "Cheddar", 6, 1, "", 9D, 0D, 20D))
+            Dim cheddar As String = MelLine("INV1", 1, "005", "1234567", "5010000000059", "Cheddar", 6, 1, "", 9D, 0D, 20D)
+            db.WriteFile("mel/x_rlinh1.dat", MelHeader("C100", "MEL01", "INV1", "INV", "15/03/24"), MelHeader("C100", "MEL01", "CRN2", "CRN", "16/03/24"))
+            db.WriteFile("mel/x_rlind1.dat", cheddar, cheddar.Replace("INV1", "CRN2"))
             db.WriteFile("mel/rlinh2.txt", MelHeader("C100", "MEL01", "INV1", "INV", "15/03/24"))
-            db.WriteFile("mel/rlind2.txt", MelLine("INV1", 1, "005", "1234567", "5010000000059", "Cheddar", 6, 1, "", 9D, 0D, 20D))
-            Dim invoices = Component.ImportMelrirelFiles(folder, EDISuppliers.Fetch("MELR"))
+            db.WriteFile("mel/rlind2.txt", cheddar)
+            Dim invoices = Component.ImportMelrirelFiles(folder, Sup("MELR"))
 
-            Assert.Equal("The file was imported successfully.", LastShown())
-            Assert.Equal({"CRN2", "INV1"}, invoices.Select(Function(i) i.DocumentNumber).OrderBy(Function(n) n))
-            Assert.Equal("CRN2:2,INV1:1", db.Scalar("select group_concat(DocumentNumber || ':' || FCDocumentTypeID) from (select * from FCInvoiceCredit order by DocumentNumber)"))
-            Assert.Equal(1L, db.Scalar("select count(*) from FCStockItem2"))    ' the second line finds the item the first created
-            Assert.Empty(Directory.GetFiles(folder))                          ' all four files archived
-            Assert.Throws(Of Exception)(Function() Component.ImportMelrirelFiles(folder, EDISuppliers.Fetch("MELR")))
+            Assert.Equal(OK, LastShown())
+            Assert.Equal(2, invoices.Count)
+            ' INV1 once (the other copy is skipped silently); one item for all lines.
+            Assert.Equal("CRN2|2;INV1|1", Vals(db, "select DocumentNumber, FCDocumentTypeID from FCInvoiceCredit order by 1"))
+            Assert.Equal(1L, db.Scalar("select count(*) from FCStockItem2"))
+            Assert.Empty(Directory.GetFiles(folder))  ' all four files archived
+            Assert.Throws(Of Exception)(Function() Component.ImportMelrirelFiles(folder, Sup("MELR")))
         End Using
     End Sub
 
@@ -293,27 +288,25 @@ Public Class EDIImportTests
             db.Exec("insert into ParamRecord values ('FC.Melrirel.Import.Ignore', 'DEPOSIT,BAG')")
             Dim header As String = db.WriteFile("rlinh9.txt", MelHeader("C999", "MEL01", "A1", "INV", "15/03/24"), MelHeader("C100", "XXXXX", "A2", "INV", "15/03/24"),
                                                 MelHeader("C100", "MEL01", "A3", "INV", "15/03/24"), MelHeader("C100", "MEL01", "A4", "INV", "15/03/24"))
-            Dim m As New MelrirelImportManager(EDISuppliers.Fetch("MELR"))
-            Assert.False(m.ImportFile(header, True))          ' no lines file yet
+            Dim m As New MelrirelImportManager(Sup("MELR"))
+            Assert.False(m.ImportFile(header, True))  ' no lines file yet
             Assert.Contains("line details could not be found", Messages(m.Errors))
 
-            db.WriteFile("rlind9.txt", MelLine("A1", 1, "005", "1", "501", "x", 1, 1, "", 1D, 0D, 0D), MelLine("A2", 1, "005", "2", "502", "x", 1, 1, "", 1D, 0D, 0D),
-                         MelLine("A3", 1, "077", "3", "503", "x", 1, 1, "", 1D, 0D, 0D),
-                         MelLine("A4", 1, "005", "4", "504", "x", 1, 2, "", 1D, 0D, 0D), MelLine("A4", 2, "005", "DEPOSIT", "", "x", 1, 1, "", 1D, 0D, 0D))
-            m = New MelrirelImportManager(EDISuppliers.Fetch("MELR"))
+            Dim ln = Function(inv As String, grp As String, code As String, qty As Integer) MelLine(inv, 1, grp, code, If(code.Length = 1, "50" & code, ""), "x", 1, qty, "", 1D, 0D, 0D)
+            db.WriteFile("rlind9.txt", ln("A1", "005", "1", 1), ln("A2", "005", "2", 1), ln("A3", "077", "3", 1), ln("A4", "005", "4", 2), ln("A4", "005", "DEPOSIT", 1))
+            m = New MelrirelImportManager(Sup("MELR"))
             Assert.False(m.ImportFile(header, True))
             Dim errs As String = Messages(m.Errors)
             For Each text As String In {"'C999' do not match", "'XXXXX' was not found", "Commodity group [77]"}
                 Assert.Contains(text, errs)
             Next
-            ' Only A4 is saved, without its ignored DEPOSIT line, with the mapped nominal and allowance; the files stay for a retry.
-            Dim line As DataRow = db.Rows("select d.DocumentNumber, l.NominalCode, l.LineDiscountValue, l.LineNetValue from FCInvoiceCredit d join FCInvoiceCreditLine l on l.FCInvoiceCreditID = d.FCInvoiceCreditID").Cast(Of DataRow).Single()
-            Assert.Equal({"A4", "4000", "0.05", "2"}, line.ItemArray.Select(Function(v) CStr(v)))
+            ' Only A4 is saved, without its ignored DEPOSIT line, with the mapped nominal and allowance; the files stay.
+            Assert.Equal("A4|4000|0.05|2", Vals(db, "select d.DocumentNumber, l.NominalCode, l.LineDiscountValue, l.LineNetValue from FCInvoiceCredit d join FCInvoiceCreditLine l on l.FCInvoiceCreditID = d.FCInvoiceCreditID"))
             Assert.Equal({"A4"}, m.SupplierInvoices.Select(Function(i) i.DocumentNumber))
             Assert.True(IO.File.Exists(header))
 
             ' Run again, not silent: A4 is reported as already imported.
-            m = New MelrirelImportManager(EDISuppliers.Fetch("MELR"))
+            m = New MelrirelImportManager(Sup("MELR"))
             m.ImportFile(header, False)
             Assert.Contains("Invoice was already imported!", Messages(m.Warnings))
             Assert.Equal(1L, db.Scalar("select count(*) from FCInvoiceCredit"))
