@@ -148,7 +148,7 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
             Return Not HasErrors
 
         Catch ex As Exception
-            Dim errorMessage As String = String.Format("Error occurred while transferring Deliveries:{0}{0}{1}", vbCrLf, ex.Message)
+            Dim errorMessage As String = String.Format("Error occurred while transferring Price History Details:{0}{0}{1}", vbCrLf, ex.Message)
             Me.RaiseStepErrorEvent(Step1, errorMessage)
 
             Return False
