@@ -110,7 +110,7 @@ Public Class DTSSupplierManager
               ' An account number like "A#1234" is treated as a consolidated code and stored as
               ' "1234".
               If oAccount.VALVIDORAccountNumber.ToUpper.StartsWith("A#") Then
-                .ConsolidatedSupplierCode = oAccount.VALVIDORAccountNumber.Trim.Replace("A#", "")
+                .ConsolidatedSupplierCode = oAccount.VALVIDORAccountNumber.Trim.Substring(2)
               ElseIf String.IsNullOrEmpty(.VALVIDORSupplierCode) AndAlso Obtaza.Connect.Franchise.Component.ActiveCompany.EDIBWGSupplier IsNot Nothing Then
                 .VALVIDORSupplierCode = oAccount.VALVIDORAccountNumber.Trim
               End If

@@ -225,7 +225,7 @@ Public Class MusgravesImportManager
         If Not invoiceCredits.IsDocumentNumberUnique(row(FIELD_DOC_NUMBER).ToString()) Then
 
             '-- throw document warning
-            Throw New SuppInvoiceMangerWarning(row.Table.Rows.IndexOf(row), _
+            Throw New SuppInvoiceMangerWarning(row.Table.Rows.IndexOf(row) + 1, _
                                                     supplier.FCSupplierCode, _
                                                     row(FIELD_DOC_NUMBER).ToString(), _
                                                     "Document was already imported")

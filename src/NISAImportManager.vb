@@ -244,7 +244,7 @@ Public Class NISAImportManager
 		' A duplicate document number raises a warning, which PopulateCollection commits and
 		' records rather than rolling back.
 		If Not oInvoices.IsDocumentNumberUnique(row.Item(FIELD_DOC_NUMBER).ToString) Then
-			Throw New SuppInvoiceMangerWarning(row.Table.Rows.IndexOf(row), oSupplier.FCSupplierCode, row(FIELD_DOC_NUMBER).ToString, "Document was already imported")
+			Throw New SuppInvoiceMangerWarning(row.Table.Rows.IndexOf(row) + 1, oSupplier.FCSupplierCode, row(FIELD_DOC_NUMBER).ToString, "Document was already imported")
 		End If
 
 		'create the invoice

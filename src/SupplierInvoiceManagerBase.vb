@@ -264,7 +264,25 @@ Public MustInherit Class SupplierInvoiceManagerBase
     ''' <returns></returns>
     ''' <remarks></remarks>
     Protected Function GetReferencedInvoiceCreditID(ByVal referencedDocumentNumber As String) As Object
-        Return 0
+        Dim sql As New StringBuilder
+
+        sql.AppendLine(String.Format("select    {0}", "FCInvoiceCreditID"))
+        sql.AppendLine(String.Format("from      {0}", "[FCInvoiceCredit]"))
+        sql.AppendLine(String.Format("where     {0} = @CompanyID", "CompanyID"))
+        sql.AppendLine(String.Format("and       {0} = @DocumentNumber", "DocumentNumber"))
+
+        Dim command = Component.PrepareTextCommand(sql.ToString)
+        Dim companyParameter = command.CreateParameter()
+        companyParameter.ParameterName = "@CompanyID"
+        companyParameter.Value = Component.ActiveCompanyId
+        command.Parameters.Add(companyParameter)
+        Dim documentNumberParameter = command.CreateParameter()
+        documentNumberParameter.ParameterName = "@DocumentNumber"
+        documentNumberParameter.Value = If(referencedDocumentNumber, String.Empty).Trim.ToUpper
+        command.Parameters.Add(documentNumberParameter)
+
+        Dim id = command.ExecuteScalar
+        Return If(id Is Nothing OrElse IsDBNull(id), 0L, System.Convert.ToInt64(id))
     End Function
 
     Protected Sub ThrowSuppInvoiceError(ByVal row As DataRow, ByVal clientCode As String, ByVal tranNumber As String, ByVal errorMessage As String)

@@ -171,15 +171,13 @@ Public Class StockTests
     <Fact>
     Public Sub InitializePhaseTwo_ProcedureCallFails_ErrorReachesTheCaller()
         Using db As New ShopDatabase()
-            Dim steps As New List(Of String)
-            Dim manager As New DTSStockManager2
-            AddHandler manager.StepError, Sub(s, e) steps.Add(e.Title)
-            Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() manager.InitializeNewStock2())
-            ' The step shows the failure; no message box (the failure is thrown, not returned).
-            Assert.Equal({"Till Stock Initialization Finilizing... Failed!"}, steps.ToArray())
             MyMessageBox.Shown.Clear()
-            Dim viaMenu As Exception = Assert.ThrowsAny(Of Exception)(Sub() Component.ImportStockItems_Initialize2())
-            Assert.Equal(ex.Message, viaMenu.Message)
+            Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Component.ImportStockItems_Initialize2())
+            ' The progress form shows the step as failed; no message box (the failure is thrown, not returned).
+            Dim form As ProgressGrid = Application.OpenForms.OfType(Of ProgressGrid)().Last()
+            Dim stepRow As ListViewItem = Find(Of ListView)(form).Items(0)
+            form.Close()
+            Assert.Equal({"Till Stock Initialization Finilizing...", "Failed", ex.Message}, {stepRow.Text, stepRow.SubItems(1).Text, stepRow.SubItems(3).Text})
             Assert.Empty(MyMessageBox.Shown)
         End Using
     End Sub
@@ -191,38 +189,27 @@ Public Class StockTests
             AddItem(db, 4, "M10", "SUP1", "", 1, 1)
             AddDocuments(db, 4, 4, "SUP1")
             db.Exec("insert into FCInvoiceCreditLine (FCInvoiceCreditID, FCStockItemID, LineNumber, ItemCode, NominalCode, CostCentre, Department) values (1, 4, 2, 'X', '5000', 'CC1', 'GRO')")
+            For line As Integer = 3 To 27
+                db.Exec("insert into FCInvoiceCreditLine (FCInvoiceCreditID, FCStockItemID, LineNumber, ItemCode, NominalCode) values (1, 4, @p0, 'X', '5100')", line)
+            Next
 
             Component.ValidateInvoiceLinesIncorrectlyMapped()
 
-            ' Only the line whose nominal differs from its item's gets a Validation confirmation of the item's nominal.
+            ' Only the lines whose nominal differs from their item's get a Validation confirmation of the item's nominal, once per item.
             Dim conf As DataRow = Row(db, "select * from FCStockItemConfirmation")
             Assert.Equal({"4", "1", "11", "1", "9", "10", "01", "Grocery"},
                          {"FCStockItemID", "FCDocumentLineID", "ConfirmationSourceID", "ConfirmationTypeID", "ConfirmationActionID", "ChangedDep", "ChangedSubDep", "ChangedDepDescr"}.Select(Function(c) CStr(conf(c))).ToArray())
-            ' A second run finds the same line but the confirmation exists already.
-            Component.ValidateInvoiceLinesIncorrectlyMapped()
-            Assert.Equal(1L, CLng(db.Scalar("select count(*) from FCStockItemConfirmation")))
-            ' Once the line is mapped like its item, there is nothing to validate: that is an error.
-            db.Exec("update FCInvoiceCreditLine set NominalCode = '5000', Department = 'GRO'")
-            Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Component.ValidateInvoiceLinesIncorrectlyMapped())
-            Assert.Equal("There are no Incorrectly Mapped Transactions!", ex.Message)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub MisMappedLines_ProgressCountsRecordsWithinTheTotal()
-        Using db As New ShopDatabase()
-            AddBasics(db)
-            AddItem(db, 4, "M10", "SUP1", "", 1, 1)
-            AddDocuments(db, 4, 4, "SUP1")
-            For line As Integer = 2 To 26
-                db.Exec("insert into FCInvoiceCreditLine (FCInvoiceCreditID, FCStockItemID, LineNumber, ItemCode, NominalCode) values (1, 4, @p0, 'X', '5100')", line)
-            Next
+            ' A second run finds the same 26 lines but the confirmation exists already; progress counts within the total.
             Dim progress As New List(Of String)
             Dim manager As New DTSStockManager2()
             AddHandler manager.StepProgress, Sub(sender, e) progress.Add(e.RecordNo & "/" & e.TotalRecords)
-
             Assert.True(manager.ValidateInvoicePendingMismapped())
             Assert.Equal({"25/26"}, progress)
+            Assert.Equal(1L, CLng(db.Scalar("select count(*) from FCStockItemConfirmation")))
+            ' Once the lines are mapped like their item, there is nothing to validate: that is an error.
+            db.Exec("update FCInvoiceCreditLine set NominalCode = '5000', CostCentre = 'CC1', Department = 'GRO'")
+            Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Component.ValidateInvoiceLinesIncorrectlyMapped())
+            Assert.Equal("There are no Incorrectly Mapped Transactions!", ex.Message)
         End Using
     End Sub
 

@@ -213,7 +213,7 @@ Public Class TillImportTests
             Component.OpenSession(IO.Path.Combine(db.Folder, "shop.db"))
             db.Exec("insert into DTSTraderAccount (ShopCode, Ledger, AccountReference, VALVIDORAccountNumber, AccountName, AddressLine1, AddressLine2, AddressLine3, AddressLine4, ContactName, TelephoneNo, MailAddress) values " &
                     "('SHOP1', 0, 'DAIRY ', 'V77', 'Dairy Direct', '1 Milk Lane', '', '', '', 'Ann', '0123', 'ann@x.test'), " &
-                    "('SHOP1', 0, 'SUP1', 'A#7788', '', '', '', '', '', '', '', ''), ('SHOP2', 0, 'OTHER', '', 'Other', '', '', '', '', '', '', '')")
+                    "('SHOP1', 0, 'SUP1', 'a#7788', '', '', '', '', '', '', '', ''), ('SHOP2', 0, 'OTHER', '', 'Other', '', '', '', '', '', '', '')")
             Component.ImportSuppliers()
 
             Assert.Equal("The Suppliers import completed successfully.", LastShown())

@@ -88,6 +88,12 @@ Public Class WholesalerImportTests
             Assert.Equal("544900000043", db.Scalar("select BarCode from FCStockItem2 where SupplierItemCode = 'CC330'"))
             Assert.True(IO.File.Exists(Path.Combine(db.Folder, "archive", "valvidor.csv")))
             Assert.False(IO.File.Exists(file))
+
+            ' A later credit refers to the invoice by its number as the supplier wrote it.
+            Dim credit = db.WriteFile("credit.csv", VHeader & ",ReferencedTransactionNumber",
+                Coke & "Credit Note,CRN1002,06/03/2025,DK4,,-12,-2.4,0,0,1,,CC330,,Cola,-24,24,0.5,-12,20,-2.4,0,0,10,Soft,01,Cola, inv1001 ")
+            Assert.True(Manager("VALV").ImportFile(credit, "F2", FileDate))
+            Assert.Equal({"INV1001|0", "CRN2001|0", "CRN1002|1"}, Table(db, "select DocumentNumber, ReferencedInvoiceCreditID from FCInvoiceCredit"))
         End Using
     End Sub
 
@@ -284,6 +290,8 @@ Public Class WholesalerImportTests
             Dim m = Manager("MUSG")
             Assert.True(m.ImportFile(db.WriteFile("m1.csv", MusgravesLines), "F1", FileDate))
             Assert.Equal("Document was already imported", Messages(m.Warnings).Single())
+            ' The file's first row is line 1.
+            Assert.Equal(1, DirectCast(m.Warnings(0), SuppInvoiceMangerWarning).FileLineNumber)
             Assert.Equal(1L, db.Scalar("select count(*) from FCInvoiceCredit where DocumentNumber = 'MC4002'"))
 
             Dim unknown = db.WriteFile("m2.csv", MRow("0=H", "1=MD5001", "12=C100", "19=M100", "21=05/03/2025", "27=380"), MusgravesLines(1),
