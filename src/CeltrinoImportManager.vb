@@ -211,7 +211,7 @@ Public Class CeltrinoImportManager
                 End If
                 .FCSupplierInvoiceID = IIf(_supplierInvoice.FCSupplierInvoiceID < 0, 0, _supplierInvoice.FCSupplierInvoiceID)
                 .TotalNetValue = ValueToDecimal(GetFirstElementTextByTagName("cac:LegalMonetaryTotal.cbc:LineExtensionAmount"))
-                .TotalTaxValue = ValueToDecimal(GetFirstElementTextByTagName("cac:TaxTotal.cbc:TaxAmount", True))
+                .TotalTaxValue = ValueToDecimal(GetFirstElementTextByTagName("cac:TaxTotal.cbc:TaxAmount"))
                 .TotalLineDiscountValue = 0
                 .DocumentDiscount = 0
                 .WeekNumber = _supplierInvoice.WeekNumber
@@ -278,11 +278,11 @@ Public Class CeltrinoImportManager
                 End If
                 .CaseQuantity = .LineQuantity
                 .ItemUnitPrice = ValueToDecimal(GetFirstElementByTagName(CType(line, XmlElement), "cac:Price.cbc:PriceAmount").InnerText)
-                .TaxRate = ValueToDecimal(GetFirstElementByTagName(CType(line, XmlElement), "cac:TaxTotal.cbc:TaxAmount.cac:TaxSubtotal.cac:TaxCategory.cbc:Percent").InnerText)
+                .TaxRate = ValueToDecimal(GetFirstElementByTagName(CType(line, XmlElement), "cac:TaxTotal.cac:TaxSubtotal.cac:TaxCategory.cbc:Percent").InnerText)
                 .LineNetValue = ValueToDecimal(GetFirstElementByTagName(CType(line, XmlElement), "cbc:LineExtensionAmount").InnerText)
                 .LineDiscountValue = 0
                 .LineDiscountPercent = 0
-                .LineTaxValue = ValueToDecimal(GetFirstElementByTagName(CType(line, XmlElement), "cac:TaxTotal.cbc:TaxAmount.cbc:TaxAmount").InnerText)
+                .LineTaxValue = ValueToDecimal(GetFirstElementByTagName(CType(line, XmlElement), "cac:TaxTotal.cbc:TaxAmount").InnerText)
 
                 'Get Tax code info.
                 Dim rates As TaxRates = New TaxRates()

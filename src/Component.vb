@@ -460,6 +460,7 @@ Public Class Component
         Dim frm As New ErrorAndWarningViewerForm
         frm.InitializeForm(importManager)
         frm.ShowDialog()
+        frm.Dispose()
     End Sub
 #End Region
 

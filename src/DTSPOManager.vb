@@ -286,6 +286,7 @@ Public Class DTSPOManager
                         oLineParameter.Value = .FCPurchaseOrderLineID
                         oCommand.Parameters.Add(oLineParameter)
                         oCommand.ExecuteNonQuery()
+                        oCommand.Dispose()
                     Catch ex3 As Exception
                     End Try
 
@@ -388,8 +389,8 @@ Public Class DTSPOManager
                 '* if we have a nominal account, change the incoming number to match it
                 If NominalUtil.LoadByIntegrationNominal(dtsOrderLine.Department, dtsOrderLine.SubDepartment, String.Empty) Then
                     ' Hub-sourced items under hub integration keep their nominal. The incoming
-                    ' department is replaced, so the line records the existing one and no
-                    ' change confirmation is raised.
+                    ' department and subdepartment are replaced, so the line records the existing
+                    ' ones and no change confirmation is raised.
                     If NominalUtil(0).FCNominalAccountID <> oStockItem.FCNominalAccountID Then
                         ' source = 4 is imported from the Connections Hub
                         If oStockItem.Source = FCStockItemSourceEnum.DTS And CType(Component.ParameterInfo, PersistentFCParameter).IntegrateWithConnectionsHub Then
@@ -397,6 +398,7 @@ Public Class DTSPOManager
                             appendConfirmationChange = False
                             ' set the incoming nominal to be the one we already have
                             dtsOrderLine.Department = oStockItem.NominalInfo.IntegrationDepartment
+                            dtsOrderLine.SubDepartment = oStockItem.NominalInfo.IntegrationSubDepartment
                         Else
                             appendConfirmationChange = True
                         End If
@@ -406,10 +408,10 @@ Public Class DTSPOManager
 
             If (oStockItem IsNot Nothing) Then
                 ' Hub-sourced items under hub integration are never updated from a delivery.
-                ' Other items take the incoming code and description when those are not empty.
+                ' Other items take the incoming code and description, trimmed, when those are not blank.
                 If Not (oStockItem.Source = FCStockItemSourceEnum.DTS And CType(Component.ParameterInfo, PersistentFCParameter).IntegrateWithConnectionsHub) Then
-                    If Not String.IsNullOrEmpty(dtsOrderLine.ItemCode) Then oStockItem.ItemCode = dtsOrderLine.ItemCode
-                    If Not String.IsNullOrEmpty(dtsOrderLine.ItemDescription) Then oStockItem.ItemDescription = dtsOrderLine.ItemDescription
+                    If Not String.IsNullOrEmpty(dtsOrderLine.ItemCode.Trim) Then oStockItem.ItemCode = dtsOrderLine.ItemCode.Trim
+                    If Not String.IsNullOrEmpty(dtsOrderLine.ItemDescription.Trim) Then oStockItem.ItemDescription = dtsOrderLine.ItemDescription.Trim
                     oStockItem.Update()
                 End If
             End If

@@ -333,8 +333,8 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
         'Creates a new stock item 
         With objStockItem
             .CompanyID = Component.ActiveCompanyId
-            .ItemCode = dtsPriceHistoryLine.ItemCode.Trim
-            .ItemDescription = dtsPriceHistoryLine.ItemDescription.Trim
+            .ItemCode = Trim(dtsPriceHistoryLine.ItemCode)
+            .ItemDescription = Trim(dtsPriceHistoryLine.ItemDescription)
             .SourceID = FCStockItemSourceEnum.DTSPriceHistory
             .FCSupplierCode = dtsPriceHistoryLine.SupplierReference
 

@@ -150,6 +150,7 @@ Public Class DTSSupplierManager
           Obtaza.Connect.Component.DataServer.Commit()
 
         Catch oEx As DTSWarning
+          Obtaza.Connect.Component.DataServer.Commit()
           _warnings.Add(oEx)
         Catch oEx As DTSException
           Obtaza.Connect.Component.DataServer.Rollback()
@@ -293,7 +294,7 @@ Public Class EDIFactImportManager
         End Try
 
 
-        RaiseStepProcessEvent(oStepStart, ediMessageCount + 1, _ediFile.Messages.Count)
+        RaiseStepProcessEvent(oStepStart, ediMessageCount, _ediFile.Messages.Count)
       Next
 
       RaiseStepEndEvent(oStepStart)
@@ -561,14 +562,14 @@ Public Class EDIFactImportManager
       Return String.Empty
     End If
 
-    ' Reads the whole file although only the first line is used.
+    ' Reads the whole file although only the first line, or the second after a UNA line, is used.
     Dim lines As String() = System.IO.File.ReadAllLines(fileName)
 
     If lines.Length = 0 Then
       Return String.Empty
     End If
 
-    Dim firstLineFields As String() = lines(0).Split("+")
+    Dim firstLineFields As String() = lines(If(lines(0).StartsWith("UNA") AndAlso lines.Length > 1, 1, 0)).Split("+")
 
     If firstLineFields.Length < 3 Then
       Return String.Empty

@@ -96,10 +96,10 @@ Public Class EDIFactFile
     _messages = New EDIFactMessages
 
     For Each edifactline As EDIFactLine In _lines
-       ' UNB lines belong to no message. Every other line must come after a UNH, or there is no
-       ' message for it to join at index Count - 1 and the lookup throws.
+       ' UNB lines, and lines before the first UNH (such as UNA), belong to no message.
        If edifactline.Type = "UNB" Then Continue For
        If edifactline.Type = "UNH" Then _messages.Add(New EDIFactMessage(_messages.Count))
+       If _messages.Count = 0 Then Continue For
 
       _messages(_messages.Count - 1).Lines.Add(edifactline)
 

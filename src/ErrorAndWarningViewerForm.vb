@@ -182,6 +182,7 @@ Public Class ErrorAndWarningViewerForm
       Dim frm As New ErrorDetailsForm
       frm.InitializeForm(dts)
       frm.ShowDialog()
+      frm.Dispose()
 
     Catch ex As Exception
       HandleError(ex)

@@ -137,14 +137,19 @@ Public Class MelrirelImportManager
 
                 Dim suppInvoice As SupplierInvoice = Me.CreateSupplierInvoice(fileHeader)
                 Me.PopulateSupplierInvoice(suppInvoice, fileHeader)
+                ' A header none of whose lines is imported gives no document, and nothing to save.
+                If suppInvoice.Documents.Count = 0 Then
+                    Me.SupplierInvoices.Remove(suppInvoice)
+                    Continue For
+                End If
 
                 Me.SaveSupplierInvoice(suppInvoice)
 
             Catch ex As Exception
                 ' CreateSupplierInvoice adds the invoice to this collection before it is
                 ' populated and saved. When the failure came after that AddNew, the last entry
-                ' is the failed invoice, and it is removed here.
-                If Me.SupplierInvoices.Count > 0 Then
+                ' is the failed invoice, with this header's number, and it is removed here.
+                If Me.SupplierInvoices.Count > 0 AndAlso Me.SupplierInvoices(Me.SupplierInvoices.Count - 1).DocumentNumber = fileHeader.H_InvoiceNo Then
                     Me.SupplierInvoices.Remove(Me.SupplierInvoices(Me.SupplierInvoices.Count - 1))
                 End If
 

@@ -99,15 +99,19 @@ Public Class NISAImportManager
 				Dim currentHeaderIdentifier As String = String.Empty
 
 				' Consecutive rows with the same shop code, document type and document number
-				' form one run. Only the first row of each run gets "H" in column 0. For keys
-				' A, A, B, A, rows 1, 3 and 4 are marked.
-				For Each dr As DataRow In _dataSource.Rows
+				' form one run. A copy of the first row of each run, with "H" in its line type,
+				' goes in before it as the run's header. For keys A, A, B, A, rows 1, 3 and 4
+				' get one.
+				For Each dr As DataRow In _dataSource.Select()
 					Dim refHeader As String = $"{dr(Me.FIELD_SHOP_CODE)}{dr(Me.FIELD_DOC_TYPE)}{dr(Me.FIELD_DOC_NUMBER)}"
 
 					If currentHeaderIdentifier = refHeader Then Continue For
 
 					currentHeaderIdentifier = refHeader
-					dr(Me.FIELD_NISA_CODE) = "H"
+					Dim headerRow As DataRow = _dataSource.NewRow()
+					headerRow.ItemArray = dr.ItemArray
+					headerRow(Me.FIELD_LINE_TYPE) = "H"
+					_dataSource.Rows.InsertAt(headerRow, _dataSource.Rows.IndexOf(dr))
 				Next
 			End If
 			RaiseStepEndEvent(e)
@@ -137,9 +141,8 @@ Public Class NISAImportManager
 					DataServer.BeginTransaction()
 
 					Dim dv As New DataView(_dataSource)
-					' Lines are matched on document number alone, not on shop code or document
-					' type.
-					dv.RowFilter = String.Format("F2='D' and F4='{0}'", dr.Row(FIELD_DOC_NUMBER))
+					' Lines are matched on document type, shop code and document number.
+					dv.RowFilter = String.Format("F2='D' and F1='{0}' and F3='{1}' and F4='{2}'", dr.Row(FIELD_DOC_TYPE).ToString.Replace("'", "''"), dr.Row(FIELD_SHOP_CODE).ToString.Replace("'", "''"), dr.Row(FIELD_DOC_NUMBER).ToString.Replace("'", "''"))
 					Dim supplierCode As String = dr.Row.Item(FIELD_NISA_CODE).ToString.Trim()
 
 					Dim oInvoice As InvoiceCredit = CreateInvoiceCreditHeader(supplierCode, dr.Row)
@@ -382,6 +385,7 @@ Public Class NISAImportManager
 			Dim nominal As NominalAccount = GetNominalMapping(CStr(row.Item(FIELD_DEPARTMENT)), CStr(row.Item(FIELD_SUB_DEPARTMENT)))
 			If pStockItem.FCNominalAccountID = 0 Then
 				pStockItem.FCNominalAccountID = nominal.FCNominalAccountID
+				pStockItem.Update()
 			End If
 
 			' If the existing FC Stock Item has a different nominal account then we reflect this in the "StockItemConfirmation" table.

@@ -135,10 +135,11 @@ Public MustInherit Class SupplierInvoiceManagerBase
             stepStart = Me.RaiseStepStartEvent("Initializing Import")
 
             _sourceFileName = fileName
-            ' Errors and warnings are reset for each import, so a reused manager does not
-            ' carry over results from an earlier file.
+            ' Errors, warnings and the supplier invoice are reset for each import, so a reused
+            ' manager does not carry over results from an earlier file.
             MyBase._errors = New DTSExceptionCollection
             MyBase._warnings = New DTSWarningCollection
+            _supplierInvoice = Nothing
 
 #If Export = 1 Then
             ' Duplicate files are only detected when built with Export = 1, and are matched by
@@ -292,8 +293,9 @@ Public MustInherit Class SupplierInvoiceManagerBase
 
     Protected Sub AppendSuppInvoiceWarning(ByVal row As DataRow, ByVal clientCode As String, ByVal tranNumber As String, ByVal warningMessage As String)
         ' Warnings are merged per supplier code and document number. The first row number
-        ' reported is kept, and a message equal to the stored one is not added twice.
-        For Each warn As SuppInvoiceMangerWarning In MyBase._warnings
+        ' reported is kept, and a message equal to the stored one is not added twice. Other
+        ' kinds of warning in the list are passed over.
+        For Each warn As SuppInvoiceMangerWarning In MyBase._warnings.OfType(Of SuppInvoiceMangerWarning)()
             If warn.SupplierCode = clientCode.ToString.Trim And warn.DocumentNumber = tranNumber.ToString.Trim Then
                 If warn.Message <> warningMessage Then
                     warn.AppendMessage(warningMessage)

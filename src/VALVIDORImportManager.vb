@@ -219,9 +219,9 @@ Public Class VALVIDORImportManager
 
         ' Check for already existing document
         For Each invoice As InvoiceCredit In _supplierInvoice.Documents
-            ' Documents are matched by upper-cased number and by type, so an invoice and a credit
+            ' Documents are matched by trimmed, upper-cased number and by type, so an invoice and a credit
             ' with the same number stay separate documents.
-            If invoice.DocumentNumber = row(VALVIDOR_TransactionNumber).ToString.ToUpper And invoice.DocumentType = documentType Then
+            If invoice.DocumentNumber = row(VALVIDOR_TransactionNumber).ToString.Trim.ToUpper And invoice.DocumentType = documentType Then
                 Return invoice
             End If
         Next
@@ -229,9 +229,9 @@ Public Class VALVIDORImportManager
         Dim result As InvoiceCredit = CreateInvoiceCreditHeader(row, documentType)
 
         ' The DRS line is added once, when the header is created, using the first row's TotalDRS.
-        ' Convert.ToDecimal throws on a blank or DBNull value, unlike ValueToDecimal.
+        ' A blank value gives 0, so no DRS line is added.
         If row.Table.Columns.Contains(VALVIDOR_TotalDRS) Then
-            Dim amount As Decimal = Convert.ToDecimal(row(VALVIDOR_TotalDRS))
+            Dim amount As Decimal = ValueToDecimal(row(VALVIDOR_TotalDRS))
             AddDRSDocumentLine(result, row, amount, row(VALVIDOR_TransactionNumber))
         End If
 

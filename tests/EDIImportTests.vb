@@ -36,18 +36,19 @@ Public Class EDIImportTests
 
     ''' <summary>Lines: "barcode|buyer code|description|qty|price|net|rate|tax"; 381 = credit note.</summary>
     Private Shared Function Celtrino(db As ShopDatabase, number As String, typeCode As String, endpoint As String, net As String, tax As String, ParamArray lines() As String) As String
-        ' Shaped as the manager reads it: line tax nested in its TaxAmount, the document's TaxTotal last.
+        ' In UBL order: the document's TaxTotal before its lines; a line's TaxSubtotal beside its TaxAmount.
         Dim k As String = If(typeCode = "381", "CreditNote", "Invoice")
         Dim x As String = String.Format("<{0} xmlns:cac='c' xmlns:cbc='b'>", k) & E("cbc:ID", number) & E("cbc:IssueDate", "2024-03-15") & E("cbc:" & k & "TypeCode", typeCode) &
             E("cac:OrderReference.cbc:ID", "PO77") & E("cac:AccountingSupplierParty.cac:Party", E("cbc:EndpointID", endpoint) & E("cac:PartyName.cbc:Name", "Celtrino")) &
-            E("cac:Delivery", E("cbc:ActualDeliveryDate", "2024-03-14") & E("cac:DeliveryParty.cac:PartyIdentification.cbc:ID", "C100")) & E("cac:LegalMonetaryTotal.cbc:LineExtensionAmount", net)
+            E("cac:Delivery", E("cbc:ActualDeliveryDate", "2024-03-14") & E("cac:DeliveryParty.cac:PartyIdentification.cbc:ID", "C100")) & E("cac:TaxTotal.cbc:TaxAmount", tax) &
+            E("cac:LegalMonetaryTotal.cbc:LineExtensionAmount", net)
         For i As Integer = 0 To lines.Length - 1
             Dim f() As String = lines(i).Split("|"c)
             x &= E("cac:" & k & "Line", E("cbc:ID", "L" & (i + 1)) & E("cbc:" & If(k = "Invoice", "Invoiced", "Credited") & "Quantity", f(3)) & E("cbc:LineExtensionAmount", f(5)) &
-                E("cac:TaxTotal.cbc:TaxAmount", E("cbc:TaxAmount", f(7)) & E("cac:TaxSubtotal.cac:TaxCategory.cbc:Percent", f(6))) & E("cac:Price.cbc:PriceAmount", f(4)) &
+                E("cac:TaxTotal", E("cbc:TaxAmount", f(7)) & E("cac:TaxSubtotal.cac:TaxCategory.cbc:Percent", f(6))) & E("cac:Price.cbc:PriceAmount", f(4)) &
                 E("cac:Item", E("cbc:Description", f(2)) & E("cac:BuyersItemIdentification.cbc:ID", f(1)) & E("cac:SellersItemIdentification.cbc:ID", "S" & i) & E("cac:StandardItemIdentification.cbc:ID", f(0))))
         Next
-        Return db.WriteFile(number & ".xml", x & E("cac:TaxTotal.cbc:TaxAmount", tax) & "</" & k & ">")
+        Return db.WriteFile(number & ".xml", x & "</" & k & ">")
     End Function
 
     ''' <summary>Elements nested along a dotted path.</summary>
@@ -68,7 +69,7 @@ Public Class EDIImportTests
     End Function
 
     Private Shared Function EdiFile(db As ShopDatabase, name As String, ParamArray messages()() As String) As String
-        Dim all As New List(Of String) From {"UNB+UNOA:3+" & EDI & "+5000000000099+240315:1200+1'"}
+        Dim all As New List(Of String) From {"UNA:+.? '", "UNB+UNOA:3+" & EDI & "+5000000000099+240315:1200+1'"}
         For Each m As String() In messages : all.AddRange(m) : Next
         all.Add("UNZ+1+1'")
         Return db.WriteFile(name, all.ToArray())

@@ -61,6 +61,11 @@ Public Class TillImportTests
             Assert.Equal(2L, db.Scalar("select count(*) from FCStockItemConfirmation"))
             Assert.Equal("SHOP2", db.Scalar("select group_concat(ShopCode) from DTSPurchaseOrder"))
             Assert.Equal(1L, db.Scalar("select count(*) from DTSPurchaseOrderLine"))
+
+            ' A later delivery of the item by its barcode, with a blank (padded) code and description, keeps them.
+            StageOrder(db, 3, "SHOP1", "PO3", "SUP1", 0D, "   |5012345678900|1|1|1|0|20|0.2")
+            Component.ImportPurchaseOrders()
+            Assert.Equal("BEANS|BEANS", db.Scalar("select ItemCode || '|' || ItemDescription from FCStockItem2 where BarCode = '501234567890'"))
         End Using
     End Sub
 

@@ -118,7 +118,7 @@ Public Class WholesalerImportTests
 
             ' A file with nothing for this shop fails as a whole.
             Dim other = db.WriteFile("other.csv", VHeader, "C200,S001,Coke,202510,EDI,Invoice,INV9,03/03/2025,DK9,,12,2.4,0,0,1,,CC330,,Cola,24,24,0.5,12,20,2.4,0,0")
-            Assert.Contains("does not contain any electronic invoice for the current shop", Fails(Sub() Manager("VALV").ImportFile(other, "F2", FileDate)))
+            Assert.Contains("does not contain any electronic invoice for the current shop", Fails(Sub() m.ImportFile(other, "F2", FileDate)))
         End Using
     End Sub
 
@@ -129,11 +129,12 @@ Public Class WholesalerImportTests
             db.Exec("update FCParameter set AllowStockItemFromSupplier = 0, InvoiceImportNominalMapSource = 1")
             db.Exec("insert into FCStockItem2 (CompanyID, ItemCode, SupplierItemCode, FCSupplierCode, BarCode) values (1, 'COLA', 'OLD', 'COCA', '544900000099')")
             db.Exec("insert into FCWholesalerNominalMap (CompanyID, WholesalerReference, AllowancePc, NominalCode) values (1, '20/01', 0, '4000')")
-            Dim file = db.WriteFile("v.csv", VHeader,
+            ' Another shop's row first, so its warning stands before those merged per document.
+            Dim file = db.WriteFile("v.csv", VHeader, "C200,S001,Coke,202510,EDI,Invoice,INV9,03/03/2025,DK9,,12,2.4,0,0,1,,CC330,,Cola,24,24,0.5,12,20,2.4,0,0",
                 Coke & "Invoice,INV1,03/03/2025,DK1,,30,2.4,0,0,1,05449000000996,CC330,,Cola,24,24,0.5,12,20,2.4,0,0,20,Drinks,01,Cola",
                 Coke & "Invoice,INV1,03/03/2025,DK1,,30,2.4,0,0,2,,X1,,Thing one,1,1,5,5,0,0,0,0,10,Misc,01,Other",
-                Coke & "Invoice,INV1,03/03/2025,DK1,,30,2.4,0,0,3,,X2,,Thing two,1,1,4,4,0,0,0,0,10,Misc,01,Other",
-                Coke & "Invoice,INV2,03/03/2025,DK2,,12.30,2.4,0,0,1,,CC330,5449000000996,Cola,24,24,0.5,12,20,2.4,0,0,20,Drinks,01,Cola")
+                Coke & "Invoice, INV1 ,03/03/2025,DK1,,30,2.4,0,0,3,,X2,,Thing two,1,1,4,4,0,0,0,0,10,Misc,01,Other",
+                Coke & "Invoice,INV2,03/03/2025,DK2,,12.30,2.4,0,,1,,CC330,5449000000996,Cola,24,24,0.5,12,20,2.4,0,0,20,Drinks,01,Cola")
             Dim m = Manager("VALV")
 
             Assert.True(m.ImportFile(file, "F1", FileDate))
@@ -219,6 +220,7 @@ Public Class WholesalerImportTests
             Setup(db)
             db.Exec("insert into VMEShop values (1, 'N0001', 'VME01')")
             db.Exec("insert into DTSCustomField (Name, IsLineField) values ('F13', 1)")
+            db.Exec("insert into FCStockItem2 (CompanyID, SourceID, BarCode, FCNominalAccountID) values (1, 11, '544900000099', 0)")
             Dim file = db.WriteFile("nisa.csv", NisaLines)
 
             Assert.NotNull(Component.ImportVALVIDORFile(file, "F1", FileDate, Edi("NISA")))
@@ -228,12 +230,21 @@ Public Class WholesalerImportTests
             Assert.Equal(0L, db.Scalar("select count(*) from FCSupplierInvoice"))
             Assert.Equal({"NV3001|1|NISA|VME01|21|4.2|0.2", "NC3002|2|NISA|VME01|-3|-0.6|0"},
                          Table(db, "select DocumentNumber, FCDocumentTypeID, FCSupplierCode, VMEShopCode, TotalNetValue, TotalTaxValue, TotalLineDiscountValue from FCInvoiceCredit"))
-            ' Items found by cleaned barcode; a nominal per department.
+            ' Items found by cleaned barcode (the stored one takes its nominal); a nominal per department.
             Assert.Equal({"1|11|1", "2|11|2"}, Table(db, "select FCStockItemID, SourceID, FCNominalAccountID from FCStockItem2"))
             Assert.Equal({"1", "2", "1"}, Table(db, "select FCStockItemID from FCInvoiceCreditLine"))
             Assert.Equal({"DRINKS|SOFT", "BAKERY|BREAD"}, Table(db, "select IntegrationDepartment, IntegrationSubDepartment from FCNominalAccount"))
             Assert.Equal({"S", "S", "S"}, Table(db, "select Value from DTSCustomFieldValue"))
             Assert.True(IO.File.Exists(Path.Combine(db.Folder, "archive", "nisa.csv")))
+
+            ' A file whose first line names its 20 columns has detail rows only, each repeating its document's header.
+            Dim named = db.WriteFile("named.csv", "Supplier,Type,Line,Shop,Number,Date,Delivery,Barcode,Code,Name,Qty,Case,Price,TaxCode,Rate,NetDisc,GrossDisc,Net,Tax,Gross",
+                "NIS01,IN,D,N0001,NV3005,05/03/2025,DL5,,NB100,Bread,2,1,1.55,S,20,0,0,3.10,0.62,3.72,BAKERY,BREAD",
+                "NIS01,IN,D,N0001,NV3005,05/03/2025,DL5,,NB200,Rolls,1,1,2.00,S,20,0,0,2.00,0.40,2.40,BAKERY,BREAD",
+                "NIS01,CR,D,N0001,NC3006,06/03/2025,-1,,NB100,Bread,-1,1,1.50,S,20,0,0,-1.50,-0.30,-1.80,BAKERY,BREAD")
+            Assert.True(Manager("NISA").ImportFile(named, "F2", FileDate))
+            Assert.Equal({"NV3005|NISA|2|5.1", "NC3006|NISA|1|-1.5"},
+                         Table(db, "select c.DocumentNumber, c.FCSupplierCode, count(*), sum(l.LineNetValue) from FCInvoiceCredit c join FCInvoiceCreditLine l using (FCInvoiceCreditID) where c.FCInvoiceCreditID > 2 group by c.FCInvoiceCreditID"))
         End Using
     End Sub
 
