@@ -142,7 +142,7 @@ Public Class NISAImportManager
 
 					Dim dv As New DataView(_dataSource)
 					' Lines are matched on document type, shop code and document number.
-					dv.RowFilter = String.Format("F2='D' and F1='{0}' and F3='{1}' and F4='{2}'", dr.Row(FIELD_DOC_TYPE).ToString.Replace("'", "''"), dr.Row(FIELD_SHOP_CODE).ToString.Replace("'", "''"), dr.Row(FIELD_DOC_NUMBER).ToString.Replace("'", "''"))
+					dv.RowFilter = String.Format("F2='D' and F1='{0}' and F3='{1}' and F4='{2}'", EscapeSqlValue(dr.Row(FIELD_DOC_TYPE).ToString), EscapeSqlValue(dr.Row(FIELD_SHOP_CODE).ToString), EscapeSqlValue(dr.Row(FIELD_DOC_NUMBER).ToString))
 					Dim supplierCode As String = dr.Row.Item(FIELD_NISA_CODE).ToString.Trim()
 
 					Dim oInvoice As InvoiceCredit = CreateInvoiceCreditHeader(supplierCode, dr.Row)
