@@ -13,7 +13,7 @@ Public Class Component
 
         ' Matches every file whose name contains "rlinh", with any extension; e.g.
         ' "x_RLINH_01.dat" is picked up. The match ignores case on Windows.
-        Dim files As String() = Directory.GetFiles(path, String.Format("*{0}*.{1}", "rlinh", "*"))
+        Dim files As String() = Directory.GetFiles(path, "*rlinh*.*")
         ' An existing folder with no matching file also throws, so callers get an exception here
         ' and not an empty result.
         If files.Length = 0 Then Throw New Exception("No files to import!")
@@ -139,9 +139,7 @@ Public Class Component
     Public Shared Function ImportVALVIDORFile(ByVal fileName As String, ByVal invoiceNo As String, ByVal invoiceDate As Date, ByVal ediSupplier As EDISupplier) As SupplierInvoice
         Dim Manager As SupplierInvoiceManagerBase = CreateImportManager(ediSupplier)
 
-        ' The manager must implement ISupportProgress, or this cast throws before anything is
-        ' imported.
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -181,7 +179,7 @@ Public Class Component
     Public Shared Sub ImportVALVIDORDeliveryFile(ByVal fileNames As String())
         Dim Manager As New VALVIDORDeliveryFileImportManager
 
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -211,7 +209,7 @@ Public Class Component
 
         Dim Manager As New BelritixWarehouseImportManager(ediSupplier)
 
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -238,7 +236,7 @@ Public Class Component
 
     Public Shared Sub ImportPurchaseOrders()
         Dim Manager As New DTSPOManager
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -262,7 +260,7 @@ Public Class Component
 
     Public Shared Sub ImportPurchaseInvoices()
         Dim Manager As New DTSPLInvManager
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -286,7 +284,7 @@ Public Class Component
 
     Public Shared Sub ImportPriceHistoryDetails()
         Dim Manager As New DTSPriceHistoryManager
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -310,7 +308,7 @@ Public Class Component
 
     Public Shared Sub ImportSuppliers()
         Dim Manager As New DTSSupplierManager
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -334,7 +332,7 @@ Public Class Component
 
     Public Shared Sub RunStockItemsCleanUp()
         Dim Manager As New DTSStockCleanUpManager
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -369,7 +367,7 @@ Public Class Component
     ''' </summary>
     Public Shared Sub ImportStockItems(ByVal doNotShowWarnings As Boolean)
         Dim Manager As New DTSStockManager2
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -396,7 +394,7 @@ Public Class Component
     ''' </summary>
     Public Shared Sub ImportStockItems_Initialize()
         Dim Manager As New DTSStockManager2
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -416,7 +414,7 @@ Public Class Component
     ''' </summary>
     Public Shared Sub ImportStockItems_Initialize2()
         Dim Manager As New DTSStockManager2
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True
@@ -437,7 +435,7 @@ Public Class Component
     ''' </summary>
     Public Shared Sub ValidateInvoiceLinesIncorrectlyMapped()
         Dim Manager As New DTSStockManager2
-        Dim form As New ProgressGrid(CType(Manager, ISupportProgress))
+        Dim form As New ProgressGrid(Manager)
         ' Configure the progress indicator/grid
         form.AllowCancel = False
         form.ExtendedView = True

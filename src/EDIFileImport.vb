@@ -141,7 +141,7 @@ Public Class EDIFileImport
         End Get
     End Property
 
-    Private _comapnyID As String
+    Private _companyID As String
 
     Public Const FIELD_StatusString As String = "StatusString"
     ''' <summary>
@@ -160,7 +160,7 @@ Public Class EDIFileImport
 
     Public ReadOnly Property CompanyID As Object
         Get
-            Return _comapnyID
+            Return _companyID
         End Get
     End Property
 

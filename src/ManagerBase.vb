@@ -383,7 +383,7 @@ Public MustInherit Class ManagerBase
 
         If stock.IgnoreChanges Then
             conf.ConfirmationTypeID = FCStockItemConfirmationTypeEnum.CatPerNominal
-            conf.ConfirmationActionID() = FCStockItemConfirmationActionEnum.None
+            conf.ConfirmationActionID = FCStockItemConfirmationActionEnum.None
         Else
             conf.ConfirmationTypeID = FCStockItemConfirmationTypeEnum.NominalChanged
             conf.ConfirmationActionID = action

@@ -209,7 +209,7 @@ Public MustInherit Class SupplierInvoiceManagerBase
 
             ' The file's client code must match, ignoring case, either the main or the
             ' alternative account number. The message only quotes the main one.
-            If Obtaza.Connect.Franchise.Component.ParameterInfo.ClientAccountNo.ToLower <> clientCode.ToString.ToLower And Obtaza.Connect.Franchise.Component.ParameterInfo.AlternativeClientAccountNo.ToLower <> clientCode.ToString.ToLower Then
+            If Obtaza.Connect.Franchise.Component.ParameterInfo.ClientAccountNo.ToLower <> clientCode.ToLower And Obtaza.Connect.Franchise.Component.ParameterInfo.AlternativeClientAccountNo.ToLower <> clientCode.ToLower Then
                 Throw New Exception(String.Format("Client code in file: '{0}' do not match with current company client code: {1}!", clientCode, Obtaza.Connect.Franchise.Component.ParameterInfo.ClientAccountNo))
             End If
 
@@ -286,28 +286,28 @@ Public MustInherit Class SupplierInvoiceManagerBase
         Return If(id Is Nothing OrElse IsDBNull(id), 0L, System.Convert.ToInt64(id))
     End Function
 
-    Protected Sub ThrowSuppInvoiceError(ByVal row As DataRow, ByVal clientCode As String, ByVal tranNumber As String, ByVal errorMessage As String)
+    Protected Sub ThrowSuppInvoiceError(ByVal row As DataRow, ByVal supplierCode As String, ByVal documentNumber As String, ByVal errorMessage As String)
         ' The row number is 1-based, matching the line numbers used in the messages.
-        Throw New SuppInvoiceMangerException(row.Table.Rows.IndexOf(row) + 1, clientCode, tranNumber, errorMessage)
+        Throw New SuppInvoiceMangerException(row.Table.Rows.IndexOf(row) + 1, supplierCode, documentNumber, errorMessage)
     End Sub
 
-    Protected Sub AppendSuppInvoiceWarning(ByVal row As DataRow, ByVal clientCode As String, ByVal tranNumber As String, ByVal warningMessage As String)
+    Protected Sub AppendSuppInvoiceWarning(ByVal row As DataRow, ByVal supplierCode As String, ByVal documentNumber As String, ByVal warningMessage As String)
         ' Warnings are merged per supplier code and document number. The first row number
         ' reported is kept, and a message equal to the stored one is not added twice. Other
         ' kinds of warning in the list are passed over.
         For Each warn As SuppInvoiceMangerWarning In MyBase._warnings.OfType(Of SuppInvoiceMangerWarning)()
-            If warn.SupplierCode = clientCode.ToString.Trim And warn.DocumentNumber = tranNumber.ToString.Trim Then
+            If warn.SupplierCode = supplierCode.Trim And warn.DocumentNumber = documentNumber.Trim Then
                 If warn.Message <> warningMessage Then
                     warn.AppendMessage(warningMessage)
                 End If
                 Exit Sub
             End If
         Next
-        MyBase._warnings.Add(New SuppInvoiceMangerWarning(row.Table.Rows.IndexOf(row) + 1, clientCode, tranNumber, warningMessage))
+        MyBase._warnings.Add(New SuppInvoiceMangerWarning(row.Table.Rows.IndexOf(row) + 1, supplierCode, documentNumber, warningMessage))
     End Sub
 
-    Protected Sub AppendSuppInvoiceException(ByVal row As DataRow, ByVal clientCode As String, ByVal tranNumber As String, ByVal errorMessage As String)
-        Me.AppendSuppInvoiceException(New SuppInvoiceMangerException(row.Table.Rows.IndexOf(row) + 1, clientCode, tranNumber, errorMessage))
+    Protected Sub AppendSuppInvoiceException(ByVal row As DataRow, ByVal supplierCode As String, ByVal documentNumber As String, ByVal errorMessage As String)
+        Me.AppendSuppInvoiceException(New SuppInvoiceMangerException(row.Table.Rows.IndexOf(row) + 1, supplierCode, documentNumber, errorMessage))
     End Sub
 
     Protected Sub AppendSuppInvoiceException(ByVal ex As SuppInvoiceMangerException)
@@ -396,8 +396,8 @@ Public MustInherit Class SupplierInvoiceManagerBase
             If supplierBarCode <> DRS_BARCODE Then
                 ' Barcodes are cleaned and stripped of leading zeros before lookup, so stored
                 ' barcodes are expected in the same form.
-                supplierBarCode = CStr(Obtaza.Connect.DTS.Component.DropLeadingZeroes(Obtaza.Connect.DTS.Component.ClearBarCode(supplierBarCode)))
-                supplierBarCode2 = CStr(Obtaza.Connect.DTS.Component.DropLeadingZeroes(Obtaza.Connect.DTS.Component.ClearBarCode(supplierBarCode2)))
+                supplierBarCode = Obtaza.Connect.DTS.Component.DropLeadingZeroes(Obtaza.Connect.DTS.Component.ClearBarCode(supplierBarCode))
+                supplierBarCode2 = Obtaza.Connect.DTS.Component.DropLeadingZeroes(Obtaza.Connect.DTS.Component.ClearBarCode(supplierBarCode2))
             End If
 
             ' An item needs a barcode, a second barcode or a supplier product code. A
@@ -442,8 +442,8 @@ Public MustInherit Class SupplierInvoiceManagerBase
         If Obtaza.Connect.Franchise.Component.ParameterInfo.AllowStockItemFromSupplier Or supplierBarCode = DRS_BARCODE Then
 
             If supplierBarCode <> DRS_BARCODE Then
-                supplierBarCode = CStr(Obtaza.Connect.DTS.Component.ClearBarCode(supplierBarCode))
-                supplierBarCode2 = CStr(Obtaza.Connect.DTS.Component.ClearBarCode(supplierBarCode2))
+                supplierBarCode = Obtaza.Connect.DTS.Component.ClearBarCode(supplierBarCode)
+                supplierBarCode2 = Obtaza.Connect.DTS.Component.ClearBarCode(supplierBarCode2)
             End If
 
             If String.IsNullOrEmpty(supplierBarCode) And String.IsNullOrEmpty(supplierBarCode2) And String.IsNullOrEmpty(supplierProductCode) Then
@@ -470,7 +470,7 @@ Public MustInherit Class SupplierInvoiceManagerBase
             With oStockItem
                 .CompanyID = Obtaza.Connect.Component.ActiveCompanyId
                 .SupplierItemCode = supplierProductCode
-                .SupplierItemDescription = supplierProductDescription.ToString.Trim
+                .SupplierItemDescription = supplierProductDescription.Trim
                 .SourceID = FCStockItemSourceEnum.Supplier
                 .FCSupplierCode = supplierCode
                 .FCNominalAccountID = 0
@@ -479,10 +479,10 @@ Public MustInherit Class SupplierInvoiceManagerBase
                 ' stored as type 2, which may be empty when only a product code was given.
                 If Not String.IsNullOrEmpty(supplierBarCode) Then
                     .BarCode = supplierBarCode
-                    .BarCodeTypeID = 1
+                    .BarCodeTypeID = FCStockItemBarCodeType.SupplierBarCode
                 Else
                     .BarCode = supplierBarCode2
-                    .BarCodeTypeID = 2
+                    .BarCodeTypeID = FCStockItemBarCodeType.SupplierProductCode
                 End If
 
                 .LoginName = Obtaza.Connect.Component.SecurityToken.Identity.Name
@@ -527,40 +527,40 @@ Public MustInherit Class SupplierInvoiceManagerBase
         ' Requires CreateVALVIDORInvoiceObject to have set _supplierInvoice first. Every
         ' document and line under it is checked.
         For Each oInvoiceCredit As InvoiceCredit In _supplierInvoice.Documents
-            Dim oLoad_TotalLineNetValue As Decimal = 0
-            Dim oLoad_TotalLineTaxValue As Decimal = 0
-            Dim oLoad_TotalLineDiscValue As Decimal = 0
+            Dim linesNetTotal As Decimal = 0
+            Dim linesTaxTotal As Decimal = 0
+            Dim linesDiscountTotal As Decimal = 0
 
             For Each oLine As InvoiceCreditLine In oInvoiceCredit.Lines
                 ' Each line value is rounded to 2 places before summing, so the totals compare
                 ' in pennies. Decimal Math.Round defaults to round-half-to-even, so 2.345
                 ' becomes 2.34.
-                oLoad_TotalLineNetValue += Math.Round(oLine.LineNetValue, 2)
-                oLoad_TotalLineTaxValue += Math.Round(oLine.LineTaxValue, 2)
-                oLoad_TotalLineDiscValue += Math.Round(oLine.LineDiscountValue, 2)
+                linesNetTotal += Math.Round(oLine.LineNetValue, 2)
+                linesTaxTotal += Math.Round(oLine.LineTaxValue, 2)
+                linesDiscountTotal += Math.Round(oLine.LineDiscountValue, 2)
             Next
 
             ' If the active company's partner is Valreno and the tax value of the document is 0 then the document header
             ' tax total should be derived from the sum of the tax values from the lines.
             If Obtaza.Connect.Franchise.Component.ActiveCompany.FCPartnerType = RALNONOFranchisePartners.Valreno AndAlso oInvoiceCredit.TotalTaxValue = 0 Then
-                oInvoiceCredit.TotalTaxValue = oLoad_TotalLineTaxValue
+                oInvoiceCredit.TotalTaxValue = linesTaxTotal
             End If
 
             ' The grand total is header minus lines for net, tax and discount added together,
             ' not the absolute size of each difference.
-            Dim oLoad_GrandTotal As Decimal = oInvoiceCredit.TotalNetValue - oLoad_TotalLineNetValue
-            oLoad_GrandTotal = oLoad_GrandTotal + (oInvoiceCredit.TotalTaxValue - oLoad_TotalLineTaxValue)
-            oLoad_GrandTotal = oLoad_GrandTotal + (oInvoiceCredit.TotalLineDiscountValue - oLoad_TotalLineDiscValue)
+            Dim totalDifference As Decimal = oInvoiceCredit.TotalNetValue - linesNetTotal
+            totalDifference = totalDifference + (oInvoiceCredit.TotalTaxValue - linesTaxTotal)
+            totalDifference = totalDifference + (oInvoiceCredit.TotalLineDiscountValue - linesDiscountTotal)
 
-            If oInvoiceCredit.TotalNetValue <> oLoad_TotalLineNetValue Or oInvoiceCredit.TotalTaxValue <> oLoad_TotalLineTaxValue Or oInvoiceCredit.TotalLineDiscountValue <> oLoad_TotalLineDiscValue Then
-                If Convert.ToDouble(Math.Abs(oLoad_GrandTotal)) >= 0.5 Then
-                    Dim oErrorMsg As String = "Totals Mismatch - DOCUMENT HEDAER VALUES HAVE BEEN FIXED ON IMPORT (see details below){0}   Header Net: {1} - Lines Net: {2}{0}   Header Tax: {3} - Lines Tax: {4}{0}   Header Disc: {5} - Lines Disc: {6}"
-                    oErrorMsg = String.Format(oErrorMsg, vbCrLf, oInvoiceCredit.TotalNetValue, oLoad_TotalLineNetValue, oInvoiceCredit.TotalTaxValue, oLoad_TotalLineTaxValue, oInvoiceCredit.TotalLineDiscountValue, oLoad_TotalLineDiscValue)
-                    _warnings.Add(New DTSWarning(oInvoiceCredit.FCSupplierCode, oInvoiceCredit.DocumentNumber, oErrorMsg))
+            If oInvoiceCredit.TotalNetValue <> linesNetTotal Or oInvoiceCredit.TotalTaxValue <> linesTaxTotal Or oInvoiceCredit.TotalLineDiscountValue <> linesDiscountTotal Then
+                If Convert.ToDouble(Math.Abs(totalDifference)) >= 0.5 Then
+                    Dim warningMessage As String = "Totals Mismatch - DOCUMENT HEDAER VALUES HAVE BEEN FIXED ON IMPORT (see details below){0}   Header Net: {1} - Lines Net: {2}{0}   Header Tax: {3} - Lines Tax: {4}{0}   Header Disc: {5} - Lines Disc: {6}"
+                    warningMessage = String.Format(warningMessage, vbCrLf, oInvoiceCredit.TotalNetValue, linesNetTotal, oInvoiceCredit.TotalTaxValue, linesTaxTotal, oInvoiceCredit.TotalLineDiscountValue, linesDiscountTotal)
+                    _warnings.Add(New DTSWarning(oInvoiceCredit.FCSupplierCode, oInvoiceCredit.DocumentNumber, warningMessage))
 
-                    oInvoiceCredit.TotalNetValue = oLoad_TotalLineNetValue
-                    oInvoiceCredit.TotalTaxValue = oLoad_TotalLineTaxValue
-                    oInvoiceCredit.TotalLineDiscountValue = oLoad_TotalLineDiscValue
+                    oInvoiceCredit.TotalNetValue = linesNetTotal
+                    oInvoiceCredit.TotalTaxValue = linesTaxTotal
+                    oInvoiceCredit.TotalLineDiscountValue = linesDiscountTotal
 
                     oInvoiceCredit.Update()
                 End If
