@@ -32,40 +32,40 @@ Public Class DTSPLInvManager
         ' Make connection to SAGE
         Obtaza.Connect.Component.ConnectToSage()
 
-        Dim currentStep As StepStartEventArgs = Nothing
+        Dim stepArgs As StepStartEventArgs = Nothing
 
         Try
             ' Raise Event - Start Process
             Me.RaiseProcessStartEvent()
 
             Me._currentStep = -1
-            currentStep = Me.RaiseStepStartEvent(String.Format("{0} Purchase Invoice Transfer Started...", Obtaza.Connect.Component.IntegratedTillSystemName))
+            stepArgs = Me.RaiseStepStartEvent(String.Format("{0} Purchase Invoice Transfer Started...", Obtaza.Connect.Component.IntegratedTillSystemName))
 
             ' Initialize object
             If Me.InitializeImportInternal() = False Then
-                Me.RaiseStepErrorEvent(currentStep, "Import process failed!")
+                Me.RaiseStepErrorEvent(stepArgs, "Import process failed!")
                 Return False
             End If
 
             ' Transfer Purchase Invoices
             If Me.TransferInInvoiceCreditInternal() = False Then
-                Me.RaiseStepErrorEvent(currentStep, "Import process failed!")
+                Me.RaiseStepErrorEvent(stepArgs, "Import process failed!")
                 Return False
             End If
 
             ' Warnings alone do not fail the import, and the call still returns True.
             If Me.HasWarnings = True Then
-                Me.RaiseStepWarningEvent(currentStep, String.Format("{0} Warnings", Me.Warnings.Count))
+                Me.RaiseStepWarningEvent(stepArgs, String.Format("{0} Warnings", Me.Warnings.Count))
             Else
                 ' Raise Event - End Step
-                Me.RaiseStepEndEvent(currentStep)
+                Me.RaiseStepEndEvent(stepArgs)
             End If
 
             ' Done
             Return True
 
         Catch ex As Exception
-            Me.RaiseStepErrorEvent(currentStep, ex.Message)
+            Me.RaiseStepErrorEvent(stepArgs, ex.Message)
             Throw ex
         Finally
             ' Disconnect from SAGE
@@ -79,7 +79,7 @@ Public Class DTSPLInvManager
     Private Function TransferInInvoiceCreditInternal() As Boolean
 
         ' Raise Event - Start Step
-        Dim currentStep As StepStartEventArgs = Me.RaiseStepStartEvent("Transferring Invoices")
+        Dim stepArgs As StepStartEventArgs = Me.RaiseStepStartEvent("Transferring Invoices")
 
         Try
             ' Application objects
@@ -138,21 +138,21 @@ Public Class DTSPLInvManager
                 End Try
 
                 ' Raise Event - Process
-                Me.RaiseStepProcessEvent(currentStep, index, oDTSInvCreditList.Count)
+                Me.RaiseStepProcessEvent(stepArgs, index, oDTSInvCreditList.Count)
                 ' The counter also advances for invoices that failed, so progress always
                 ' reaches the list count.
                 index += 1
             Next
 
             ' Raise Event - End Step
-            Me.RaiseStepEndEvent(currentStep)
+            Me.RaiseStepEndEvent(stepArgs)
 
             ' Return result
             Return (Not Me.HasErrors)
 
         Catch ex As Exception
             Dim description As String = String.Format("Error occurred while transferring Invoices:{0}{0}{1}", vbNewLine, ex.Message)
-            Me.RaiseStepErrorEvent(currentStep, description)
+            Me.RaiseStepErrorEvent(stepArgs, description)
             Throw New Exception(description)
         End Try
 
@@ -219,7 +219,7 @@ Public Class DTSPLInvManager
                 .SysNotes = String.Format("Imported from ConnectDT on : {0}", Date.Now.ToString("yyyy.MM.dd_HH.mm"))
 
                 ' Must stay after DocumentDate is set, since the week is taken from it.
-                .WeekNumber = CStr(Obtaza.Connect.Franchise.Component.GetWeekNumber(.DocumentDate))
+                .WeekNumber = Obtaza.Connect.Franchise.Component.GetWeekNumber(.DocumentDate)
 
                 ' Leave blank
                 .FCSupplierInvoiceID = 0
@@ -258,7 +258,7 @@ Public Class DTSPLInvManager
                 Dim appendConfirmationChange As Boolean = False
                 Dim appendConfirmationNewItem As Boolean = False
 
-                Dim oInvoiceCreditLine As InvoiceCreditLine = DirectCast(oInvoice.Lines.AddNew(), InvoiceCreditLine)
+                Dim oInvoiceCreditLine As InvoiceCreditLine = oInvoice.Lines.AddNew()
                 With oInvoiceCreditLine
                     Dim oStockItem As StockItem = Me.CreateStockItemObject(dtsInvoice, oDTSInvoiceLine, appendConfirmationChange, appendConfirmationNewItem)
 
@@ -287,14 +287,14 @@ Public Class DTSPLInvManager
 
                     .CaseQuantity = oDTSInvoiceLine.CaseQuantity
 
-                    Dim focValue As Decimal = 0
+                    Dim focQuantity As Decimal = 0
                     If Obtaza.Connect.Component.ActiveCompany.RCPartnerType = ACSRetailPartners.BrasaRia Then
                         ' For BrasaRia the free-of-charge quantity arrives in hundredths in
                         ' LineEditTypeID. For example, 250 gives 2.5, and a line quantity of
                         ' 10 becomes 7.5 charged units.
-                        focValue = Convert.ToDecimal(oDTSInvoiceLine.LineEditTypeID)
-                        focValue = focValue / 100D
-                        .LineQuantity = oDTSInvoiceLine.LineQuantity - focValue
+                        focQuantity = Convert.ToDecimal(oDTSInvoiceLine.LineEditTypeID)
+                        focQuantity = focQuantity / 100D
+                        .LineQuantity = oDTSInvoiceLine.LineQuantity - focQuantity
                     Else
                         .LineQuantity = oDTSInvoiceLine.LineQuantity
                     End If
@@ -346,8 +346,8 @@ Public Class DTSPLInvManager
 
                     ' Added after the charged line is saved, so the copy takes its final
                     ' values. The new line's discount is not added to TotalLineDiscountValue.
-                    If Obtaza.Connect.Component.ActiveCompany.RCPartnerType = ACSRetailPartners.BrasaRia And focValue > 0 Then
-                        Me.AddFreeOfChargeLine(oInvoice, oInvoiceCreditLine, focValue)
+                    If Obtaza.Connect.Component.ActiveCompany.RCPartnerType = ACSRetailPartners.BrasaRia And focQuantity > 0 Then
+                        Me.AddFreeOfChargeLine(oInvoice, oInvoiceCreditLine, focQuantity)
                     End If
 
                     ' Add change in nominal for confirmation reason
@@ -416,22 +416,22 @@ Public Class DTSPLInvManager
     ''' its values.
     ''' </summary>
     Private Sub AddFreeOfChargeLine(ByVal oInvoice As InvoiceCredit, ByVal oInvoiceLine As InvoiceCreditLine, ByVal focQuantity As Decimal)
-        Dim foc As InvoiceCreditLine = oInvoice.Lines.AddNew()
+        Dim focLine As InvoiceCreditLine = oInvoice.Lines.AddNew()
 
         ' Copy fields
         For Each oField As DataField In oInvoiceLine.Fields
             ' The ID is not copied, so the new line keeps its own identity instead of taking
             ' the charged line's.
             If oField.FieldName <> "FCInvoiceCreditLineID" Then
-                foc.Fields.Item(oField.FieldName).CurrentValue = oField.CurrentValue
+                focLine.Fields.Item(oField.FieldName).CurrentValue = oField.CurrentValue
             End If
         Next
 
-        foc.LineQuantity = focQuantity
-        foc.LineDiscountPercent = 100D  ' 100% OFF
-        foc.RecalculateLineValues(True)
+        focLine.LineQuantity = focQuantity
+        focLine.LineDiscountPercent = 100D  ' 100% OFF
+        focLine.RecalculateLineValues(True)
         ' Update
-        foc.Update()
+        focLine.Update()
     End Sub
     ''' <summary>
     ''' Returns Nothing, with a warning, when both item code and barcode are blank. Otherwise it
@@ -504,10 +504,10 @@ Public Class DTSPLInvManager
     Private Function AddStockItem(ByVal dtsInvoice As DTSInvoiceCredit, ByVal dtsInvoiceLine As DTSInvoiceCreditLine, ByRef appendConfirmationNewItem As Boolean) As StockItem
 
         Dim oFCList As StockItems = New StockItems()
-        Dim oFCStckItem As StockItem = oFCList.AddNew()
+        Dim oStockItem As StockItem = oFCList.AddNew()
 
         ' Insert Stock Item properties
-        With oFCStckItem
+        With oStockItem
             .CompanyID = Obtaza.Connect.Component.ActiveCompanyId
             .ItemCode = dtsInvoiceLine.ItemCode.Trim()
             .ItemDescription = dtsInvoiceLine.ItemDescription.Trim()
@@ -551,7 +551,7 @@ Public Class DTSPLInvManager
         appendConfirmationNewItem = True
 
         ' Return Stock Item
-        Return oFCStckItem
+        Return oStockItem
     End Function
     ''' <summary>
     ''' Keeps one warning per supplier and document number. Further messages are appended to it,

@@ -79,11 +79,11 @@ Public Class DTSPOManager
         Try
             Dim oOrders As New PurchaseOrders
             Dim oDTSOrders As New DTSPurchaseOrders
-            If Not oDTSOrders.LoadByMessage(CType(Component.ParameterInfo, PersistentFCParameter).RetailShopCode, DTSMessageEnum.NewPurchaseOrder, DTSDirectionEnum.Upload) Then
+            If Not oDTSOrders.LoadByMessage(Component.ParameterInfo.RetailShopCode, DTSMessageEnum.NewPurchaseOrder, DTSDirectionEnum.Upload) Then
                 Throw New Exception("There are no New Deliveries to be transferred!")
             End If
 
-            Dim iFileCount As Integer = 1
+            Dim index As Integer = 1
             ' Each delivery runs in its own transaction. A DTSException rolls back only that
             ' delivery and the loop goes on. Any other exception rolls back and ends the whole
             ' run.
@@ -115,8 +115,8 @@ Public Class DTSPOManager
                     Component.DataServer.Rollback()
                     Throw ex
                 End Try
-                RaiseStepProcessEvent(oStepEventArgs, iFileCount, oDTSOrders.Count)
-                iFileCount += 1
+                RaiseStepProcessEvent(oStepEventArgs, index, oDTSOrders.Count)
+                index += 1
             Next
 
             RaiseStepEndEvent(oStepEventArgs)
@@ -161,7 +161,7 @@ Public Class DTSPOManager
                 .TotalNetValue = dtsOrder.TotalNetValue * oSuppliers(0).ExRate
                 ' Foreign suppliers and VAT-exempt shops get zero tax, matching the line
                 ' rules.
-                If oSuppliers(0).IsForeing Or CType(Component.ParameterInfo, PersistentFCParameter).ShopIsVATExempt Then
+                If oSuppliers(0).IsForeing Or Component.ParameterInfo.ShopIsVATExempt Then
                     .TotalTaxValue = 0
                 Else
                     .TotalTaxValue = dtsOrder.TotalTaxValue * oSuppliers(0).ExRate
@@ -190,12 +190,12 @@ Public Class DTSPOManager
     End Function
 
     Private Sub CreateOrderLines(dtsOrder As DTSPurchaseOrder, oOrder As PurchaseOrder)
-        Dim aTotalVAT As Decimal
+        Dim totalVat As Decimal
         For Each oDTSOrderLine As DTSPurchaseOrderLine In dtsOrder.Lines
             Try
                 Dim bAppendConfirmNewStockItem As Boolean = False
                 Dim bAppendConfirmChangeItem As Boolean = False
-                Dim oOrderLine = CType(oOrder.Lines.AddNew, PurchaseOrderLine)
+                Dim oOrderLine As PurchaseOrderLine = oOrder.Lines.AddNew()
                 With oOrderLine
                     ' This must run before the department is copied further down, because
                     ' CreateStockItemObject may overwrite oDTSOrderLine.Department with the
@@ -238,7 +238,7 @@ Public Class DTSPOManager
                             .LineNetValue = .ItemUnitPrice * .LineQuantity
                         End If
 
-                    ElseIf CType(Component.ParameterInfo, PersistentFCParameter).ShopIsVATExempt Then
+                    ElseIf Component.ParameterInfo.ShopIsVATExempt Then
                         .TaxRate = 0
                         .LineTaxValue = 0
 
@@ -246,16 +246,16 @@ Public Class DTSPOManager
                         ' For Henderson Tech the incoming TaxRate is an integration code, not
                         ' a percentage. A negative lookup result means the code has no
                         ' mapping, and the thrown error fails the whole delivery.
-                        Dim iTaxIntRef As Decimal = TaxRates.FetchByRCIntegrationCode(CInt(oDTSOrderLine.TaxRate))
-                        If iTaxIntRef < 0 Then
+                        Dim mappedTaxRate As Decimal = TaxRates.FetchByRCIntegrationCode(CInt(oDTSOrderLine.TaxRate))
+                        If mappedTaxRate < 0 Then
                             ' The code is padded to two digits in the message, e.g. 5 shows as
                             ' 05.
                             Throw New Exception(String.Format("Henderson Tech Tax Code {0} is not on RETAIL Mapping Table", oDTSOrderLine.TaxRate.ToString("00")))
                         Else
-                            .TaxRate = iTaxIntRef
+                            .TaxRate = mappedTaxRate
                             ' For example, a mapped rate of 20 on a net of 10.00 gives 2.0000,
                             ' kept to 4 places.
-                            .LineTaxValue = Math.Round(oDTSOrderLine.LineNetValue * (iTaxIntRef / 100), 4)
+                            .LineTaxValue = Math.Round(oDTSOrderLine.LineNetValue * (mappedTaxRate / 100), 4)
                         End If
                     Else
                         .TaxRate = oDTSOrderLine.TaxRate
@@ -275,11 +275,11 @@ Public Class DTSPOManager
                     Try
                         ' The RSP is written by a separate statement after the line is saved.
                         ' Any error here is ignored and the line is kept without it.
-                        Dim iRsp As Double = oDTSOrderLine.ItemRSP
+                        Dim itemRsp As Double = oDTSOrderLine.ItemRSP
                         Dim oCommand As IDbCommand = Component.PrepareTextCommand("update FCPurchaseOrderLine set ItemRSP = @ItemRSP where FCPurchaseOrderLineID = @FCPurchaseOrderLineID")
                         Dim oRspParameter As IDbDataParameter = oCommand.CreateParameter()
                         oRspParameter.ParameterName = "@ItemRSP"
-                        oRspParameter.Value = iRsp
+                        oRspParameter.Value = itemRsp
                         oCommand.Parameters.Add(oRspParameter)
                         Dim oLineParameter As IDbDataParameter = oCommand.CreateParameter()
                         oLineParameter.ParameterName = "@FCPurchaseOrderLineID"
@@ -287,7 +287,7 @@ Public Class DTSPOManager
                         oCommand.Parameters.Add(oLineParameter)
                         oCommand.ExecuteNonQuery()
                         oCommand.Dispose()
-                    Catch ex3 As Exception
+                    Catch
                     End Try
 
                     ' The confirmation needs the saved line ID and is only added when the
@@ -331,13 +331,13 @@ Public Class DTSPOManager
         ' Totals are rebuilt from the saved lines, replacing the header figures set in
         ' CreateOrderHeader. Tax is summed unrounded and rounded once, so three lines of
         ' 0.3333 give 1.00, where rounding each line first would give 0.99.
-        aTotalVAT = 0 : oOrder.TotalNetValue = 0
+        totalVat = 0 : oOrder.TotalNetValue = 0
         For Each oOrderLine As PurchaseOrderLine In oOrder.Lines
             oOrder.TotalNetValue += oOrderLine.LineNetValue
             ' Total VAT updated here to avoid rounding problems
-            aTotalVAT += oOrderLine.LineTaxValue
+            totalVat += oOrderLine.LineTaxValue
         Next
-        oOrder.TotalTaxValue = Math.Round(aTotalVAT, 2)
+        oOrder.TotalTaxValue = Math.Round(totalVat, 2)
 
         oOrder.Update()
     End Sub
@@ -355,9 +355,9 @@ Public Class DTSPOManager
     ''' </summary>
     Private Sub AddFreeOfChargeLine(oOrder As PurchaseOrder, oOrderLine As PurchaseOrderLine, focQuantity As Decimal)
         Dim oFOCOrderLine As PurchaseOrderLine
-        oFOCOrderLine = CType(oOrder.Lines.AddNew, PurchaseOrderLine)
-        For Each DataField As DataField In oOrderLine.Fields
-            If DataField.FieldName <> "FCPurchaseOrderLineID" Then oFOCOrderLine.Fields.Item(DataField.FieldName).CurrentValue = DataField.CurrentValue
+        oFOCOrderLine = oOrder.Lines.AddNew()
+        For Each field As DataField In oOrderLine.Fields
+            If field.FieldName <> "FCPurchaseOrderLineID" Then oFOCOrderLine.Fields.Item(field.FieldName).CurrentValue = field.CurrentValue
         Next
         oFOCOrderLine.LineQuantity = focQuantity
         oFOCOrderLine.LineDiscountPercent = 100
@@ -393,7 +393,7 @@ Public Class DTSPOManager
                     ' ones and no change confirmation is raised.
                     If NominalUtil(0).FCNominalAccountID <> oStockItem.FCNominalAccountID Then
                         ' source = 4 is imported from the Connections Hub
-                        If oStockItem.Source = FCStockItemSourceEnum.DTS And CType(Component.ParameterInfo, PersistentFCParameter).IntegrateWithConnectionsHub Then
+                        If oStockItem.Source = FCStockItemSourceEnum.DTS And Component.ParameterInfo.IntegrateWithConnectionsHub Then
                             ' We don't append because the change is going to come from the hub
                             appendConfirmationChange = False
                             ' set the incoming nominal to be the one we already have
@@ -409,7 +409,7 @@ Public Class DTSPOManager
             If (oStockItem IsNot Nothing) Then
                 ' Hub-sourced items under hub integration are never updated from a delivery.
                 ' Other items take the incoming code and description, trimmed, when those are not blank.
-                If Not (oStockItem.Source = FCStockItemSourceEnum.DTS And CType(Component.ParameterInfo, PersistentFCParameter).IntegrateWithConnectionsHub) Then
+                If Not (oStockItem.Source = FCStockItemSourceEnum.DTS And Component.ParameterInfo.IntegrateWithConnectionsHub) Then
                     If Not String.IsNullOrEmpty(dtsOrderLine.ItemCode.Trim) Then oStockItem.ItemCode = dtsOrderLine.ItemCode.Trim
                     If Not String.IsNullOrEmpty(dtsOrderLine.ItemDescription.Trim) Then oStockItem.ItemDescription = dtsOrderLine.ItemDescription.Trim
                     oStockItem.Update()
@@ -439,14 +439,14 @@ Public Class DTSPOManager
                 .FCNominalAccountID = NominalUtil(0).FCNominalAccountID
             Else
                 Try
-                    Dim oNew As NominalAccount = NominalUtil.AddNew()
-                    oNew.CompanyID = Component.ActiveCompanyId
-                    oNew.LoginName = Component.SecurityToken.Identity.Name
-                    oNew.IntegrationDepartment = dtsOrderLine.Department
-                    oNew.IntegrationSubDepartment = dtsOrderLine.SubDepartment
-                    oNew.Update()
+                    Dim oNominal As NominalAccount = NominalUtil.AddNew()
+                    oNominal.CompanyID = Component.ActiveCompanyId
+                    oNominal.LoginName = Component.SecurityToken.Identity.Name
+                    oNominal.IntegrationDepartment = dtsOrderLine.Department
+                    oNominal.IntegrationSubDepartment = dtsOrderLine.SubDepartment
+                    oNominal.Update()
 
-                    .FCNominalAccountID = oNew.FCNominalAccountID
+                    .FCNominalAccountID = oNominal.FCNominalAccountID
                 Catch ex As Exception
                     AddDTSWarning(dtsOrder, String.Format("Department/SubDepartment combination: [{0}/{1}] was not found, " &
                                                           "an error occurred while trying to add it", dtsOrderLine.Department, dtsOrderLine.SubDepartment))

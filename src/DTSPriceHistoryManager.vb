@@ -73,15 +73,15 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
     Private Function TransferInPriceHistoryInternal() As Boolean
 
         'Creates the progress message for price history transfer
-        Dim Step1 As Obtaza.Windows.Forms.StepStartEventArgs = Me.RaiseStepStartEvent("Transferring Price History Details")
+        Dim stepArgs As Obtaza.Windows.Forms.StepStartEventArgs = Me.RaiseStepStartEvent("Transferring Price History Details")
         ' An empty load for the shop throws a plain Exception. This happens outside the Try
         ' below, so TransferInHistory reports it and rethrows it instead of returning False.
         Dim dtsPriceHistories As New DTSPurchasePriceHistories
 
         'Loads Price Histories
-        If Not dtsPriceHistories.LoadByShop(CType(Component.ParameterInfo, PersistentFCParameter).RetailShopCode) Then
+        If Not dtsPriceHistories.LoadByShop(Component.ParameterInfo.RetailShopCode) Then
             'Writes a progress message
-            Me.RaiseStepErrorEvent(Step1, "There are no New Price History Details to be transferred!")
+            Me.RaiseStepErrorEvent(stepArgs, "There are no New Price History Details to be transferred!")
             'Raises an exception containing the failed message
             Throw New Exception("There are no New Price History Details to be transferred!")
         End If
@@ -93,7 +93,7 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
             Dim objPriceHistory As PriceHistory = Nothing
 
             For Each dtsPriceHistory As DTSPurchasePriceHistory In dtsPriceHistories
-                Me.RaiseStepProcessEvent(Step1, counter, max)
+                Me.RaiseStepProcessEvent(stepArgs, counter, max)
                 ' Cleared on every pass so that a failure before the header is saved cannot
                 ' make the Catch below delete the previous record's header.
                 objPriceHistory = Nothing
@@ -103,7 +103,7 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
                     objPriceHistory = CreatePriceHistoryHeader(dtsPriceHistory)
 
                     'Create new price history lines
-                    CreatePriceHistoryHeaderLines(dtsPriceHistory, objPriceHistory)
+                    CreatePriceHistoryLines(dtsPriceHistory, objPriceHistory)
 
                     'If it gets to this point the entire price history is transfered,
                     'if it fails at any point before then it isn't
@@ -114,7 +114,7 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
                     ' loop moves on to the next record. Any other exception leaves the loop
                     ' and ends the whole transfer in the outer Catch, returning False.
                     Me.AddDTSException(dtsEx)
-                    Me.RaiseStepErrorEvent(Step1, dtsEx.Message)
+                    Me.RaiseStepErrorEvent(stepArgs, dtsEx.Message)
 
                     ' The header is saved before its lines, so a failure partway through
                     ' leaves a saved header with some of its lines. Deleting it by ID removes
@@ -130,8 +130,8 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
                     Catch delEx As SqlClient.SqlException
                         ' A failed rollback is logged as a further error rather than thrown,
                         ' so the remaining records are still processed.
-                        Dim exNew As New DTSException(dtsPriceHistory.SupplierReference, dtsPriceHistory.ImportDateTime.ToString, New Exception(delEx.Message))
-                        Me.AddDTSException(exNew)
+                        Dim deleteError As New DTSException(dtsPriceHistory.SupplierReference, dtsPriceHistory.ImportDateTime.ToString, New Exception(delEx.Message))
+                        Me.AddDTSException(deleteError)
                     End Try
                 Finally
                     ' Advanced in Finally so failed records also move the progress bar towards
@@ -141,7 +141,7 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
             Next
 
             'Ends the step
-            Me.RaiseStepEndEvent(Step1)
+            Me.RaiseStepEndEvent(stepArgs)
 
             'Either returns true if the process completed without errors
             'or it returns false to indicate the process failed
@@ -149,7 +149,7 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
 
         Catch ex As Exception
             Dim errorMessage As String = String.Format("Error occurred while transferring Price History Details:{0}{0}{1}", vbCrLf, ex.Message)
-            Me.RaiseStepErrorEvent(Step1, errorMessage)
+            Me.RaiseStepErrorEvent(stepArgs, errorMessage)
 
             Return False
         End Try
@@ -197,12 +197,12 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
 
     End Function
 
-    Private Sub CreatePriceHistoryHeaderLines(ByVal dtsPriceHistory As DTSPurchasePriceHistory, ByVal oPriceHistory As PriceHistory)
+    Private Sub CreatePriceHistoryLines(ByVal dtsPriceHistory As DTSPurchasePriceHistory, ByVal oPriceHistory As PriceHistory)
 
-        Dim Step2 As Obtaza.Windows.Forms.StepStartEventArgs = Me.RaiseStepStartEvent("Transferring Price History Line Details")
+        Dim lineStepArgs As Obtaza.Windows.Forms.StepStartEventArgs = Me.RaiseStepStartEvent("Transferring Price History Line Details")
 
         Try
-            Dim line_count As Integer = 0
+            Dim lineCount As Integer = 0
             Dim connectSupplier As New Suppliers
 
             For Each dtsPriceHistoryLine As DTSPurchasePriceHistoryLine In dtsPriceHistory.Lines
@@ -254,21 +254,21 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
                 'We set this object to nothing because we don't care about it after updating the database
                 'any changes to it will not affect anything.
                 oPriceHistoryLine = Nothing
-                line_count += 1
+                lineCount += 1
                 'Updates the progress dialog every 50 lines
-                If line_count Mod 50 = 0 Then
-                    Me.RaiseStepProcessEvent(Step2, line_count, dtsPriceHistory.Lines.Count)
+                If lineCount Mod 50 = 0 Then
+                    Me.RaiseStepProcessEvent(lineStepArgs, lineCount, dtsPriceHistory.Lines.Count)
                 End If
             Next
 
             'We set the progress to 100%
             'Because the process is skiping if the line count MOD 50 is not equal to 0
-            Me.RaiseStepProcessEvent(Step2, dtsPriceHistory.Lines.Count, dtsPriceHistory.Lines.Count)
+            Me.RaiseStepProcessEvent(lineStepArgs, dtsPriceHistory.Lines.Count, dtsPriceHistory.Lines.Count)
 
             'Tidies up the progress bar
-            Me.RaiseStepEndEvent(Step2)
+            Me.RaiseStepEndEvent(lineStepArgs)
         Catch ex As Exception
-            RaiseStepErrorEvent(Step2, ex.Message)
+            RaiseStepErrorEvent(lineStepArgs, ex.Message)
             ' Wrapped with the header's supplier reference and import date, so line failures
             ' are keyed the same way as header failures.
             Throw New DTSException(dtsPriceHistory.SupplierReference, dtsPriceHistory.ImportDateTime.ToString, ex)
@@ -287,36 +287,36 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
             End If
 
             'Looks for an existing stock item by barcodes, item code and supplier reference
-            Dim ObjStockItem As StockItem = MyBase.FindStockItem(FCStockItemSourceEnum.DTSPriceHistory, _
+            Dim foundStockItem As StockItem = MyBase.FindStockItem(FCStockItemSourceEnum.DTSPriceHistory, _
                                                                  dtsPriceHistoryLine.ItemBarcode1, _
                                                                  dtsPriceHistoryLine.ItemBarcode2, _
                                                                  dtsPriceHistoryLine.ItemBarcode3, _
                                                                  dtsPriceHistoryLine.ItemCode, _
                                                                  dtsPriceHistoryLine.SupplierReference)
             'Checks if there is stock item
-            If ObjStockItem Is Nothing Then
+            If foundStockItem Is Nothing Then
                 ' A stock item is only created when no existing one matches.
-                ObjStockItem = AddStockItem(dtsPriceHistory, dtsPriceHistoryLine)
+                foundStockItem = AddStockItem(dtsPriceHistory, dtsPriceHistoryLine)
             End If
 
             'Returns the stock item
-            If Not ObjStockItem Is Nothing Then
+            If Not foundStockItem Is Nothing Then
                 'Updates the item code if one is given
                 If Not String.IsNullOrEmpty(dtsPriceHistoryLine.ItemCode) Then
-                    ObjStockItem.ItemCode = dtsPriceHistoryLine.ItemCode
+                    foundStockItem.ItemCode = dtsPriceHistoryLine.ItemCode
                 End If
 
                 'Updates the item description if one is given
                 If Not String.IsNullOrEmpty(dtsPriceHistoryLine.ItemDescription) Then
-                    ObjStockItem.ItemDescription = dtsPriceHistoryLine.ItemDescription
+                    foundStockItem.ItemDescription = dtsPriceHistoryLine.ItemDescription
                 End If
 
                 'Update the stock item code if id does exist
-                ObjStockItem.Update()
+                foundStockItem.Update()
             End If
 
             'Returns the stock item
-            CreateStockItemObject = ObjStockItem
+            CreateStockItemObject = foundStockItem
 
         Catch ex As Exception
             ' Wrapped with the line's supplier reference and item code, so the caller's
@@ -360,7 +360,7 @@ Public Class DTSPriceHistoryManager : Inherits ManagerBase
             End If
 
             ' A new item takes its barcode only from the first barcode, always typed as EAN.
-            .BarCode = CStr(Obtaza.Connect.DTS.Component.ClearBarCode(dtsPriceHistoryLine.ItemBarcode1))
+            .BarCode = Obtaza.Connect.DTS.Component.ClearBarCode(dtsPriceHistoryLine.ItemBarcode1)
             .BarCodeTypeID = BarCodeTypeEnum.EAN
             .LoginName = Component.SecurityToken.Identity.Name
             .Update()

@@ -70,12 +70,12 @@ Public Class DTSStockCleanUpManager : Inherits ManagerBase
 
     Private Sub RemoveUnsedStockItemsInternal(ByVal args As Obtaza.Windows.Forms.StepStartEventArgs)
 
-        Dim Step1 As Obtaza.Windows.Forms.StepStartEventArgs = Me.RaiseStepStartEvent("deleted items:")
+        Dim deleteStepArgs As Obtaza.Windows.Forms.StepStartEventArgs = Me.RaiseStepStartEvent("deleted items:")
         Try
             'Get Stock Items to remove
             Dim itemsToScan As StockItems = Me.GetStockItemsToScan
-            Dim line_count As Integer = 0
-            Dim max As Object = itemsToScan.Count
+            Dim scannedCount As Integer = 0
+            Dim totalItems As Integer = itemsToScan.Count
             ' Reset at the start of each run, so DeletedRecords only counts the last run.
             _deletedRecords = 0
 
@@ -106,7 +106,7 @@ Public Class DTSStockCleanUpManager : Inherits ManagerBase
                         itemsToScan.Delete(item.FCStockItemID)
                         ' Reports the number deleted so far against the total scanned, while
                         ' the every-100 update below reports items scanned.
-                        Me.RaiseStepProcessEvent(Step1, _deletedRecords, CInt(max))
+                        Me.RaiseStepProcessEvent(deleteStepArgs, _deletedRecords, totalItems)
                     Else
                         'Checks if the item contains Nominal ID, which indicates it contains a match
                         If item.FCNominalAccountID > 0 Then
@@ -127,10 +127,10 @@ Public Class DTSStockCleanUpManager : Inherits ManagerBase
                     Me.RaiseStepErrorEvent(args, ex.Message)
                 Finally
                     ' Continue For still runs this Finally, so skipped items are counted too.
-                    line_count += 1
+                    scannedCount += 1
                     'Updates the progress dialog every 100 lines
-                    If line_count Mod 100 = 0 Then
-                        Me.RaiseStepProcessEvent(args, CType(line_count, Integer), CType(max, Integer))
+                    If scannedCount Mod 100 = 0 Then
+                        Me.RaiseStepProcessEvent(args, scannedCount, totalItems)
                     End If
                 End Try
             Next
@@ -139,7 +139,7 @@ Public Class DTSStockCleanUpManager : Inherits ManagerBase
             Throw ex
         Finally
             ' The step is closed even when the scan fails.
-            Me.RaiseStepEndEvent(Step1)
+            Me.RaiseStepEndEvent(deleteStepArgs)
         End Try
     End Sub
 

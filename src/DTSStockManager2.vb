@@ -28,7 +28,7 @@ Public Class DTSStockManager2
             ' The same flag chooses the import path in TransferInStock, so the title always
             ' matches the source actually read.
             If Obtaza.Connect.Franchise.Component.ParameterInfo.IntegrateWithConnectionsHub Then
-                Return String.Format("Import Stock Item Details from Connections Hub")
+                Return "Import Stock Item Details from Connections Hub"
             Else
                 Return String.Format("Import {0} Stock Item Details", IntegratedTillSystemName)
             End If
@@ -257,11 +257,11 @@ Public Class DTSStockManager2
     End Function
 
     Private Sub InitializeNewStockRecursive(ByVal args As StepStartEventArgs)
-        Dim items As New StockItems_OLD()
-        Dim totCount As Integer = items.NewStock_CountByCompany()
+        Dim oldItems As New StockItems_OLD()
+        Dim totCount As Integer = oldItems.NewStock_CountByCompany()
         Dim count As Integer = 0
-        While items.NewStock_LoadTop100ToTransfer() = True
-            For Each oldItem As StockItem_OLD In items
+        While oldItems.NewStock_LoadTop100ToTransfer() = True
+            For Each oldItem As StockItem_OLD In oldItems
                 ' Items without barcodes go through the supplier and document-line route.
                 ' Otherwise each barcode creates or reuses its own new item. If one barcode
                 ' fails, the old item is marked -1, but the remaining barcodes are still
@@ -317,24 +317,24 @@ Public Class DTSStockManager2
         Dim confirmationType As FCStockItemConfirmationTypeEnum = FCStockItemConfirmationTypeEnum.None
 
         'find latest order...
-        Dim orderLine As IFCDocumentLine = Nothing
+        Dim latestLine As IFCDocumentLine = Nothing
         ' SourceID 1 takes the supplier from the latest invoice/credit line. Any other source
         ' takes it from the latest purchase order line.
         If oldItem.SourceID = 1 Then
-            Dim invoices As New InvoiceCreditLines()
-            If invoices.LoadLatestByItem(oldItem.FCStockItemID) Then
-                orderLine = invoices(0)
+            Dim invoiceLines As New InvoiceCreditLines()
+            If invoiceLines.LoadLatestByItem(oldItem.FCStockItemID) Then
+                latestLine = invoiceLines(0)
             End If
         Else
-            Dim orders As New PurchaseOrderLines()
-            If orders.LoadLatestByItem(oldItem.FCStockItemID) Then
-                orderLine = orders(0)
+            Dim orderLines As New PurchaseOrderLines()
+            If orderLines.LoadLatestByItem(oldItem.FCStockItemID) Then
+                latestLine = orderLines(0)
             End If
         End If
 
         ' Without a document line there is no supplier to key on. The old item is closed with
         ' -1 and an error, and no new item is created.
-        If orderLine Is Nothing Then
+        If latestLine Is Nothing Then
             oldItem.NewStock_NewID = -1
             oldItem.NewStock_Transferred = True
             oldItem.NewStock_TransferError = "ITEM Could Not be transferred (no latest doc line found)"
@@ -342,7 +342,7 @@ Public Class DTSStockManager2
             Return
         End If
 
-        If orderLine.ParentDocument.SupplierInfo.FCSupplierCode = String.Empty Then
+        If latestLine.ParentDocument.SupplierInfo.FCSupplierCode = String.Empty Then
             oldItem.NewStock_NewID = -1
             oldItem.NewStock_Transferred = True
             oldItem.NewStock_TransferError = "ITEM Could Not be transferred (no FC Supplier Code)"
@@ -353,11 +353,11 @@ Public Class DTSStockManager2
         ' Both lookups are scoped to the FC supplier code. SourceID 1 matches on supplier item
         ' code, others on item code.
         If oldItem.SourceID = 1 Then
-            If items.LoadBySupplierItemCode(oldItem.SupplierItemCode, orderLine.ParentDocument.SupplierInfo.FCSupplierCode) Then
+            If items.LoadBySupplierItemCode(oldItem.SupplierItemCode, latestLine.ParentDocument.SupplierInfo.FCSupplierCode) Then
                 stockItem = items(0)
             End If
         Else
-            If items.LoadByItemCode(oldItem.ItemCode, orderLine.ParentDocument.SupplierInfo.FCSupplierCode) Then
+            If items.LoadByItemCode(oldItem.ItemCode, latestLine.ParentDocument.SupplierInfo.FCSupplierCode) Then
                 stockItem = items(0)
             End If
         End If
@@ -370,7 +370,7 @@ Public Class DTSStockManager2
             confirmationType = FCStockItemConfirmationTypeEnum.NominalChange
         End If
 
-        stockItem.FCSupplierCode = orderLine.ParentDocument.SupplierInfo.FCSupplierCode
+        stockItem.FCSupplierCode = latestLine.ParentDocument.SupplierInfo.FCSupplierCode
         ' Items moved without barcodes are stored with an empty barcode and barcode type 0.
         stockItem.BarCode = String.Empty
         stockItem.BarCodeTypeID = 0
@@ -404,7 +404,7 @@ Public Class DTSStockManager2
         oldItem.Update()
     End Sub
 
-    Private Sub InitializeNewStockTransfer(ByVal item As StockItem_OLD, ByVal barCode As StockItemBarcode)
+    Private Sub InitializeNewStockTransfer(ByVal oldItem As StockItem_OLD, ByVal barCode As StockItemBarcode)
 
         Dim items As New StockItems()
         Dim stockItem As StockItem = Nothing
@@ -417,31 +417,31 @@ Public Class DTSStockManager2
             ' Unlike the no-barcode route, a barcode match overwrites the existing item's
             ' nominal directly and records no confirmation. The match is by cleaned barcode
             ' alone, whatever the supplier.
-            If item.FCNominalAccountID <> stockItem.FCNominalAccountID Then
-                stockItem.FCNominalAccountID = item.FCNominalAccountID
+            If oldItem.FCNominalAccountID <> stockItem.FCNominalAccountID Then
+                stockItem.FCNominalAccountID = oldItem.FCNominalAccountID
             End If
         Else
             stockItem = items.AddNew()
             stockItem.CompanyID = ActiveCompanyId
             stockItem.BarCode = Obtaza.Connect.DTS.Component.ClearBarCode(barCode.BarCode)
             stockItem.BarCodeTypeID = barCode.BarCodeTypeID
-            stockItem.FCNominalAccountID = item.FCNominalAccountID
+            stockItem.FCNominalAccountID = oldItem.FCNominalAccountID
             stockItem.LoginName = "Init"
         End If
-        stockItem.SourceID = item.SourceID
-        stockItem.ItemCode = item.ItemCode
-        stockItem.ItemDescription = item.ItemDescription
-        stockItem.SupplierItemCode = item.SupplierItemCode
-        stockItem.SupplierItemDescription = item.SupplierItemDescription
+        stockItem.SourceID = oldItem.SourceID
+        stockItem.ItemCode = oldItem.ItemCode
+        stockItem.ItemDescription = oldItem.ItemDescription
+        stockItem.SupplierItemCode = oldItem.SupplierItemCode
+        stockItem.SupplierItemDescription = oldItem.SupplierItemDescription
         stockItem.Update()
 
         'carry on...
-        RefreshDocumentLinesLink(item.FCStockItemID, stockItem.FCStockItemID)
+        RefreshDocumentLinesLink(oldItem.FCStockItemID, stockItem.FCStockItemID)
 
 
-        item.NewStock_Transferred = True
-        item.NewStock_NewID = stockItem.FCStockItemID
-        item.Update()
+        oldItem.NewStock_Transferred = True
+        oldItem.NewStock_NewID = stockItem.FCStockItemID
+        oldItem.Update()
     End Sub
 
     ''' <summary>
@@ -618,12 +618,12 @@ Public Class DTSStockManager2
 
         Dim items = ACSStockItems.GetAllItems()
         Dim count = 0
-        For Each itm As ACSStockItem In items
+        For Each hubItem As ACSStockItem In items
             ' Declared outside the Try so the Catch can report it. It holds the hub code until
             ' a supplier is matched, and the FC supplier code after that.
             Dim supplierCode = String.Empty
             Try
-                supplierCode = itm.GetSupplierCode()
+                supplierCode = hubItem.GetSupplierCode()
 
                 Dim supplier As Supplier = Nothing
 
@@ -631,9 +631,9 @@ Public Class DTSStockManager2
                 ' supplier code and then with its central billing code. Other suppliers are
                 ' matched by consolidated code. With no match, the hub supplier code is stored
                 ' unchanged.
-                If itm.IsCentralBillingSupplier() Then
+                If hubItem.IsCentralBillingSupplier() Then
                     supplier = Suppliers.FetchSupplierByVALVIDORCode(supplierCode)
-                    If supplier Is Nothing Then supplier = Suppliers.FetchSupplierByVALVIDORCode(itm.GetCentralBillingCode())
+                    If supplier Is Nothing Then supplier = Suppliers.FetchSupplierByVALVIDORCode(hubItem.GetCentralBillingCode())
                 Else
                     supplier = Suppliers.FetchSupplierByConsolidatedCode(supplierCode)
                 End If
@@ -642,9 +642,9 @@ Public Class DTSStockManager2
                     supplierCode = supplier.FCSupplierCode
                 End If
 
-                TransferHubStockIn(itm, supplierCode)
+                TransferHubStockIn(hubItem, supplierCode)
             Catch excep As Exception
-                Me.AddDTSException(New DTSException(supplierCode, itm.ItemCode & "-" & itm.ItemDescription, excep))
+                Me.AddDTSException(New DTSException(supplierCode, hubItem.ItemCode & "-" & hubItem.ItemDescription, excep))
                 RaiseStepErrorEvent(args, excep.Message)
             Finally
                 count += 1
@@ -664,14 +664,14 @@ Public Class DTSStockManager2
         Try
             ' Creates or updates one stock item per barcode that is not empty after cleaning.
             ' An item with no usable barcode writes nothing.
-            For Each bc In incomingItem.BarCodes
-                If Not String.IsNullOrEmpty(Obtaza.Connect.DTS.Component.ClearBarCode(bc.BarCode)) Then
+            For Each hubBarCode In incomingItem.BarCodes
+                If Not String.IsNullOrEmpty(Obtaza.Connect.DTS.Component.ClearBarCode(hubBarCode.BarCode)) Then
                     Dim confirmationType As FCStockItemConfirmationTypeEnum = FCStockItemConfirmationTypeEnum.None
 
                     ' Hub items carry no sub-department, so the nominal is matched on
                     ' department with an empty sub-department.
                     Dim nominal As NominalAccount = GetNominal(incomingItem.DepartmentCode, String.Empty)
-                    Dim stockItem As StockItem = DTSStockHubHelper.FindStockItem(FCStockItemSourceEnum.Hub, bc.BarCode, incomingItem.ItemCode, supplierCode)
+                    Dim stockItem As StockItem = DTSStockHubHelper.FindStockItem(FCStockItemSourceEnum.Hub, hubBarCode.BarCode, incomingItem.ItemCode, supplierCode)
 
                     If stockItem Is Nothing Then
                         Dim items As New StockItems()
@@ -689,9 +689,9 @@ Public Class DTSStockManager2
                     stockItem.ItemCode = incomingItem.ItemCode
                     stockItem.ItemDescription = incomingItem.ItemDescription
                     ' The stored barcode is run through ClearBarCode and then
-                    ' DropLeadingZeroes. The lookup above is given the raw bc.BarCode.
-                    stockItem.BarCode = Obtaza.Connect.DTS.Component.DropLeadingZeroes(Obtaza.Connect.DTS.Component.ClearBarCode(bc.BarCode))
-                    stockItem.BarCodeTypeID = bc.BarCodeTypeID
+                    ' DropLeadingZeroes. The lookup above is given the raw hubBarCode.BarCode.
+                    stockItem.BarCode = Obtaza.Connect.DTS.Component.DropLeadingZeroes(Obtaza.Connect.DTS.Component.ClearBarCode(hubBarCode.BarCode))
+                    stockItem.BarCodeTypeID = hubBarCode.BarCodeTypeID
                     stockItem.Update()
 
                     If confirmationType <> FCStockItemConfirmationTypeEnum.None Then

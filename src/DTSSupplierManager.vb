@@ -77,7 +77,7 @@ Public Class DTSSupplierManager
     Try
 
       Dim oAccounts As New Obtaza.Connect.DTS.DTSTraderAccounts
-      If Not oAccounts.LoadByLedger(CType(Obtaza.Connect.Franchise.Component.ParameterInfo, PersistentFCParameter).RetailShopCode, DTSLedgerEnum.Creditors) Then
+      If Not oAccounts.LoadByLedger(Obtaza.Connect.Franchise.Component.ParameterInfo.RetailShopCode, DTSLedgerEnum.Creditors) Then
         ' Caught by the outer handler below and rethrown with the transfer error prefix.
         Throw New System.Exception("There are no New Suppliers to be transferred!")
       End If
@@ -159,10 +159,8 @@ Public Class DTSSupplierManager
           'Simply log exception, continue with next row
           Obtaza.Connect.Component.DataServer.Rollback()
 
-          Dim oValException As Obtaza.Data.Core.AvValidationException = oEx
-
           If oSupplier IsNot Nothing Then
-            _errors.Add(New DTSException(oSupplier.FCSupplierCode, oSupplier.SupplierName, oValException.ExceptionList(0).Message))
+            _errors.Add(New DTSException(oSupplier.FCSupplierCode, oSupplier.SupplierName, oEx.ExceptionList(0).Message))
           End If
 
         Catch ex As System.Exception
@@ -243,7 +241,7 @@ Public Class EDIFactImportManager
     Dim oStepStart As Obtaza.Windows.Forms.StepStartEventArgs = RaiseStepStartEvent("Populating Document Collection")
 
     Try
-      CreateVALVIDORInvoiceObject(CType(Obtaza.Connect.Franchise.Component.ParameterInfo, PersistentFCParameter).ClientAccountNo, GetWeekNumber(_invoiceDate), True)
+      CreateVALVIDORInvoiceObject(Obtaza.Connect.Franchise.Component.ParameterInfo.ClientAccountNo, GetWeekNumber(_invoiceDate), True)
 
       Dim ediMessageCount As Integer = 0
 
@@ -327,7 +325,7 @@ Public Class EDIFactImportManager
     Dim sDocNo As String = ediMessage.Lines.GetLine("BGM").GetValue(2)
     ' For a segment like DTM+137:value:format, field 1 holds "137:value:format" and sub-value 1
     ' is the date text itself.
-    Dim sDocDate As DateTime = ConvertNISADate(ediMessage.Lines.GetLine("DTM", "137").GetValue(1, 1))
+    Dim docDate As DateTime = ConvertNISADate(ediMessage.Lines.GetLine("DTM", "137").GetValue(1, 1))
     Dim sSuppCode As String = ediMessage.Lines.GetLine("NAD", "SU").GetValue(2)
 
     If sSuppCode = EDISupplier.CheckExpressionID Then
@@ -362,7 +360,7 @@ Public Class EDIFactImportManager
         .FCSupplierCode = oSupplier.FCSupplierCode
         .CompanyID = Obtaza.Connect.Component.ActiveCompanyId
         .DocumentNumber = sDocNo
-        .DocumentDate = sDocDate
+        .DocumentDate = docDate
         .WeekNumber = GetWeekNumber(.DocumentDate)
         ' GetLine throws when the RFF+DQ segment is absent, which rejects the whole message.
         .DeliveryDocumentNumber = ediMessage.Lines.GetLine("RFF", "DQ").GetValue(1, 1)
@@ -396,7 +394,7 @@ Public Class EDIFactImportManager
   Private Sub AppendInvoiceLineItem(oInvoice As InvoiceCredit, ediLine As EDIFactMessage)
     Dim oLine As InvoiceCreditLine
 
-    oLine = CType(oInvoice.Lines.AddNew, InvoiceCreditLine)
+    oLine = oInvoice.Lines.AddNew()
     oLine.FCInvoiceCreditID = oInvoice.FCInvoiceCreditID
     ' Stays 0 only if GetStockItem returns Nothing; otherwise a matched or newly created item is
     ' linked.
@@ -453,7 +451,7 @@ Public Class EDIFactImportManager
 
     Dim oSQL As New System.Text.StringBuilder
 
-    oSQL.AppendLine(String.Format("select    *"))
+    oSQL.AppendLine("select    *")
     oSQL.AppendLine(String.Format("from      {0}", "[FCStockItem2]"))
     oSQL.AppendLine(String.Format("where     {0} = {1}", "CompanyID", Obtaza.Connect.Franchise.Component.ActiveCompany.CompanyID))
     ' Single quotes are doubled so the codes stay inside the SQL string literals.
@@ -520,10 +518,10 @@ Public Class EDIFactImportManager
       If Not String.IsNullOrEmpty(shopMapping) Then
         For Each s As String In shopMapping.Split(";")
           If Not String.IsNullOrEmpty(s) Then
-            Dim map() As String = s.Split("=")
+            Dim pair() As String = s.Split("=")
             ' The parameter format is "partyId=shopCode;partyId=shopCode". A repeated party ID
-            ' makes Add throw, and an entry without "=" fails on map(1).
-            _ediDelPartyToShopMap.Add(map(0).Trim(), map(1).Trim())
+            ' makes Add throw, and an entry without "=" fails on pair(1).
+            _ediDelPartyToShopMap.Add(pair(0).Trim(), pair(1).Trim())
           End If
         Next
       End If
@@ -569,14 +567,14 @@ Public Class EDIFactImportManager
       Return String.Empty
     End If
 
-    Dim firstLineFields As String() = lines(If(lines(0).StartsWith("UNA") AndAlso lines.Length > 1, 1, 0)).Split("+")
+    Dim unbFields As String() = lines(If(lines(0).StartsWith("UNA") AndAlso lines.Length > 1, 1, 0)).Split("+")
 
-    If firstLineFields.Length < 3 Then
+    If unbFields.Length < 3 Then
       Return String.Empty
     End If
 
     ' In a UNB interchange header, index 2 is the sender identification.
-    Return firstLineFields(2).Trim()
+    Return unbFields(2).Trim()
   End Function
 End Class
 
