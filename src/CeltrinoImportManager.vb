@@ -26,16 +26,16 @@ Public Class CeltrinoImportManager
     End Property
 
     Protected Overrides Function LoadFile() As Boolean
-        Dim se As StepStartEventArgs = RaiseStepStartEvent(String.Format("Loading {0} Source file", Component.IntegratedSupplierSystemName))
+        Dim stepArgs As StepStartEventArgs = RaiseStepStartEvent(String.Format("Loading {0} Source file", Component.IntegratedSupplierSystemName))
 
         Try
             _xmlDoc = New XmlDocument()
             _xmlDoc.Load(_sourceFileName)
 
-            RaiseStepEndEvent(se)
+            RaiseStepEndEvent(stepArgs)
             Return True
         Catch ex As Exception
-            RaiseStepErrorEvent(se, ex.Message)
+            RaiseStepErrorEvent(stepArgs, ex.Message)
             Throw ex
         End Try
     End Function
@@ -45,7 +45,7 @@ Public Class CeltrinoImportManager
     ''' </summary>
     ''' <returns>False in case there's any error.</returns>
     Protected Overrides Function PopulateCollection() As Boolean
-        Dim se As StepStartEventArgs = RaiseStepStartEvent("Populating Document Collection")
+        Dim stepArgs As StepStartEventArgs = RaiseStepStartEvent("Populating Document Collection")
 
         Try
 
@@ -60,29 +60,29 @@ Public Class CeltrinoImportManager
             End If
 
             'Create Master Invoice object.
-            CreateVALVIDORInvoiceObject(ediCompanyID, CStr(Component.GetWeekNumber(invoiceDate)), Not Component.ParameterInfo.EDIImportCreateHeaderForEachFile)
+            CreateVALVIDORInvoiceObject(ediCompanyID, Component.GetWeekNumber(invoiceDate), Not Component.ParameterInfo.EDIImportCreateHeaderForEachFile)
 
-            Dim termCode As String = String.Empty
+            Dim documentTypeCode As String = String.Empty
             Try
-                termCode = GetFirstElementTextByTagName("cbc:InvoiceTypeCode")
+                documentTypeCode = GetFirstElementTextByTagName("cbc:InvoiceTypeCode")
             Catch ex As Exception
-                termCode = GetFirstElementTextByTagName("cbc:CreditNoteTypeCode")
+                documentTypeCode = GetFirstElementTextByTagName("cbc:CreditNoteTypeCode")
             End Try
 
-            Dim invoice As InvoiceCredit = CreateInvoiceCreditHeader(IIf(termCode = "380", FCDocumentTypeEnum.Invoice, FCDocumentTypeEnum.Credit), invoiceDate)
+            Dim invoice As InvoiceCredit = CreateInvoiceCreditHeader(IIf(documentTypeCode = "380", FCDocumentTypeEnum.Invoice, FCDocumentTypeEnum.Credit), invoiceDate)
             If Not invoice Is Nothing Then
-                Dim line As XmlNodeList = _xmlDoc.DocumentElement.GetElementsByTagName("cac:InvoiceLine")
-                If termCode = "381" Then
-                    line = _xmlDoc.DocumentElement.GetElementsByTagName("cac:CreditNoteLine")
+                Dim lineNodes As XmlNodeList = _xmlDoc.DocumentElement.GetElementsByTagName("cac:InvoiceLine")
+                If documentTypeCode = "381" Then
+                    lineNodes = _xmlDoc.DocumentElement.GetElementsByTagName("cac:CreditNoteLine")
                 End If
-                For Each lineItem As XmlNode In line
-                    Dim lineNo As Integer = ValueToInt(GetFirstElementByTagName(CType(lineItem, XmlElement), "cbc:ID").InnerText.ToString.Replace("L", ""))
+                For Each lineItem As XmlNode In lineNodes
+                    Dim lineNo As Integer = ValueToInt(GetFirstElementByTagName(CType(lineItem, XmlElement), "cbc:ID").InnerText.Replace("L", ""))
                     AppendInvoiceLineItem(invoice, lineNo, lineItem)
-                    RaiseStepProcessEvent(se, lineNo, line.Count)
+                    RaiseStepProcessEvent(stepArgs, lineNo, lineNodes.Count)
                 Next
             End If
 
-            RaiseStepEndEvent(se)
+            RaiseStepEndEvent(stepArgs)
 
             'Stop if any error so far at "Populating Document Collection" level.
             If Me.HasErrors Then
@@ -112,7 +112,7 @@ Public Class CeltrinoImportManager
             Me.AppendSuppInvoiceException(ex)
         Catch ex As Exception
             Component.DataServer.Rollback()
-            RaiseStepErrorEvent(se, ex.Message)
+            RaiseStepErrorEvent(stepArgs, ex.Message)
             Throw ex
         End Try
     End Function
@@ -151,7 +151,7 @@ Public Class CeltrinoImportManager
         ' ------------------------------------------------------------------------------------------------
         Dim sql As New StringBuilder
 
-        sql.AppendLine(String.Format("select    count(*)"))
+        sql.AppendLine("select    count(*)")
         sql.AppendLine(String.Format("from      {0}", "[FCInvoiceCredit]"))
         sql.AppendLine(String.Format("where     {0} = {1}", "CompanyID", Component.ActiveCompany.CompanyID))
         sql.AppendLine(String.Format("and       {0} = {1}", "FCDocumentTypeID", CInt(documentType)))
@@ -194,7 +194,7 @@ Public Class CeltrinoImportManager
                 Return Nothing
             End If
 
-            Dim customerAccountNo As String = GetFirstElementTextByTagName("cac:OrderReference.cbc:ID")
+            Dim orderReference As String = GetFirstElementTextByTagName("cac:OrderReference.cbc:ID")
             Dim deliveryDate = GetFirstElementTextByTagName("cac:Delivery.cbc:ActualDeliveryDate")
 
             ' Add new invoice.
@@ -205,7 +205,7 @@ Public Class CeltrinoImportManager
                 .CompanyID = Component.ActiveCompanyId
                 .DocumentNumber = documentNumber
                 .DocumentDate = documentDate.Date
-                .DeliveryDocumentNumber = IIf(String.IsNullOrEmpty(customerAccountNo), documentNumber, customerAccountNo)
+                .DeliveryDocumentNumber = IIf(String.IsNullOrEmpty(orderReference), documentNumber, orderReference)
                 If Not String.IsNullOrEmpty(deliveryDate) Then
                     .DeliveryDocumentDate = CDate(ParseDate(deliveryDate))
                 End If
@@ -233,7 +233,7 @@ Public Class CeltrinoImportManager
             Return newInvoice
 
         Catch ex As Exception
-            ' Base class will add the error to the collection and continue with the next record.
+            ' PopulateCollection records this error and rolls back the file.
             Throw New SuppInvoiceMangerException(0, supplierCode, _supplierInvoice.DocumentNumber, ex)
         End Try
 
@@ -242,7 +242,7 @@ Public Class CeltrinoImportManager
     Private Sub AppendInvoiceLineItem(oInvoice As InvoiceCredit, lineNo As Integer, line As XmlNode)
         Try
             Dim mustAppendNewItemConfirmation As Boolean = False
-            Dim invoiceLine As InvoiceCreditLine = DirectCast(oInvoice.Lines.AddNew(), InvoiceCreditLine)
+            Dim invoiceLine As InvoiceCreditLine = oInvoice.Lines.AddNew()
             With invoiceLine
                 .FCInvoiceCreditID = oInvoice.FCInvoiceCreditID
 
@@ -307,7 +307,7 @@ Public Class CeltrinoImportManager
                 End If
             End With
         Catch ex As Exception
-            ' Base class will add the error to the collection and continue with the next record.
+            ' PopulateCollection records this error and rolls back the file.
             Throw New SuppInvoiceMangerException(lineNo, oInvoice.SupplierCode, _supplierInvoice.DocumentNumber, ex)
         End Try
     End Sub
@@ -363,7 +363,7 @@ Public Class CeltrinoImportManager
             With newItem
                 .CompanyID = Component.ActiveCompanyId
                 .SupplierItemCode = supplierProductCode
-                .SupplierItemDescription = supplierProductDescription.ToString.Trim
+                .SupplierItemDescription = supplierProductDescription.Trim
                 .SourceID = FCStockItemSourceEnum.Invoicing
                 .FCSupplierCode = supplierCode
                 .FCNominalAccountID = 0

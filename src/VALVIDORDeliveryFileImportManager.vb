@@ -107,8 +107,8 @@ Public Class VALVIDORDeliveryFileImportManager
         ' Takes the first Party element found anywhere under InvoiceTo. The file passes if it
         ' matches either the main or the alternative account number, ignoring case, but the
         ' message shows only the main one.
-        Dim xmlInvoiceTo As XmlElement = Me.GetElelementByTagName(purchaseInvoiceXML, "InvoiceTo")
-        Dim clientCode As String = Me.GetElelementTextByTagName(xmlInvoiceTo, "Party")
+        Dim xmlInvoiceTo As XmlElement = Me.GetElementByTagName(purchaseInvoiceXML, "InvoiceTo")
+        Dim clientCode As String = Me.GetElementTextByTagName(xmlInvoiceTo, "Party")
         If ParameterInfo.ClientAccountNo.ToLower <> clientCode.ToLower _
             And ParameterInfo.AlternativeClientAccountNo.ToLower <> clientCode.ToLower Then
 
@@ -120,12 +120,12 @@ Public Class VALVIDORDeliveryFileImportManager
                 )
         End If
 
-        Dim xmlInvoiceReferences As XmlElement = Me.GetElelementByTagName(purchaseInvoiceXML, "InvoiceReferences")
-        Dim invoiceNumber As String = Me.GetElelementTextByTagName(xmlInvoiceReferences, "SuppliersInvoiceNumber")
+        Dim xmlInvoiceReferences As XmlElement = Me.GetElementByTagName(purchaseInvoiceXML, "InvoiceReferences")
+        Dim invoiceNumber As String = Me.GetElementTextByTagName(xmlInvoiceReferences, "SuppliersInvoiceNumber")
 
         If Not orders.IsDocumentNumberUnique(invoiceNumber) Then
-            Dim xmlSupplierNode As XmlElement = Me.GetElelementByTagName(purchaseInvoiceXML, "Supplier")
-            Dim xmlSupplierText As String = Me.GetElelementTextByTagName(xmlSupplierNode, "Party")
+            Dim xmlSupplierNode As XmlElement = Me.GetElementByTagName(purchaseInvoiceXML, "Supplier")
+            Dim xmlSupplierText As String = Me.GetElementTextByTagName(xmlSupplierNode, "Party")
             _warnings.Add(New DTSWarning(xmlSupplierText, invoiceNumber, "Delivery has been already imported"))
         End If
 
@@ -142,24 +142,24 @@ Public Class VALVIDORDeliveryFileImportManager
             .ReconciledDocumentID = 0
             .DocumentType = type
 
-            Dim xmlSupplierNode As XmlElement = Me.GetElelementByTagName(xml, "Supplier")
+            Dim xmlSupplierNode As XmlElement = Me.GetElementByTagName(xml, "Supplier")
 
-            Dim valvidorSupplierCode As Object = Me.GetElelementTextByTagName(xmlSupplierNode, "Party")
+            Dim valvidorSupplierCode As Object = Me.GetElementTextByTagName(xmlSupplierNode, "Party")
             Dim supplierMap As Supplier = Me.GetSupplierMapping(valvidorSupplierCode)
 
             .FCSupplierCode = supplierMap.FCSupplierCode
 
             ' Takes the first InvoiceDate anywhere in the document. The date text is parsed
             ' with the current culture, and unparsable text fails the whole file.
-            Dim xmlDate As String = Me.GetElelementTextByTagName(xml.DocumentElement, "InvoiceDate")
+            Dim xmlDate As String = Me.GetElementTextByTagName(xml.DocumentElement, "InvoiceDate")
             .DocumentDate = System.Convert.ToDateTime(xmlDate)
 
-            Dim xmlInvoiceReferences As XmlElement = Me.GetElelementByTagName(xml, "InvoiceReferences")
-            .DocumentNumber = Me.GetElelementTextByTagName(xmlInvoiceReferences, "SuppliersInvoiceNumber")
+            Dim xmlInvoiceReferences As XmlElement = Me.GetElementByTagName(xml, "InvoiceReferences")
+            .DocumentNumber = Me.GetElementTextByTagName(xmlInvoiceReferences, "SuppliersInvoiceNumber")
 
-            Dim xmlDelivery As XmlElement = Me.GetElelementByTagName(xml, "Delivery")
-            .DeliveryDocumentDate = System.Convert.ToDateTime(Me.GetElelementTextByTagName(xmlDelivery, "PreferredDate"))
-            .DeliveryDocumentNumber = Me.GetElelementTextByTagName(xmlInvoiceReferences, "ContractOrderReference")
+            Dim xmlDelivery As XmlElement = Me.GetElementByTagName(xml, "Delivery")
+            .DeliveryDocumentDate = System.Convert.ToDateTime(Me.GetElementTextByTagName(xmlDelivery, "PreferredDate"))
+            .DeliveryDocumentNumber = Me.GetElementTextByTagName(xmlInvoiceReferences, "ContractOrderReference")
 
             .ImportedBy = SecurityToken.Identity.Name
             .ImportedDate = Date.Now
@@ -187,65 +187,65 @@ Public Class VALVIDORDeliveryFileImportManager
         Dim xmlNodes As XmlNodeList = xml.GetElementsByTagName("InvoiceLine")
         For Each xmlLine As XmlElement In xmlNodes
 
-            xmlQuantity = Me.GetElelementByTagName(xmlLine, "Quantity")
+            xmlQuantity = Me.GetElementByTagName(xmlLine, "Quantity")
             ' A negative quantity sends the line to the credit-note order, and zero or
             ' positive goes to the invoice. The quantity is stored with its sign, so credit
             ' lines keep negative quantities.
-            qty = Me.GetElelementNumberByTagName(xmlQuantity, "Amount")
+            qty = Me.GetElementNumberByTagName(xmlQuantity, "Amount")
 
-            Dim objLine As PurchaseOrderLine
+            Dim orderLine As PurchaseOrderLine
             If (qty < 0) Then
-                objLine = orderReturn.Lines.AddNew
-                objLine.FCPurchaseOrderID = orderReturn.FCPurchaseOrderID
+                orderLine = orderReturn.Lines.AddNew
+                orderLine.FCPurchaseOrderID = orderReturn.FCPurchaseOrderID
             Else
-                objLine = order.Lines.AddNew
-                objLine.FCPurchaseOrderID = order.FCPurchaseOrderID
+                orderLine = order.Lines.AddNew
+                orderLine.FCPurchaseOrderID = order.FCPurchaseOrderID
             End If
 
-            objLine.LineNumber = System.Convert.ToInt32(Me.GetElelementTextByTagName(xmlLine, "LineNumber"))
-            objLine.UnitIdentifier = FCDocumentLineUnitIdentifier.Case
+            orderLine.LineNumber = System.Convert.ToInt32(Me.GetElementTextByTagName(xmlLine, "LineNumber"))
+            orderLine.UnitIdentifier = FCDocumentLineUnitIdentifier.Case
 
-            xmlProduct = Me.GetElelementByTagName(xmlLine, "Product")
+            xmlProduct = Me.GetElementByTagName(xmlLine, "Product")
 
-            objLine.ItemCode = Me.GetElelementTextByTagName(xmlProduct, "SuppliersProductCode")
+            orderLine.ItemCode = Me.GetElementTextByTagName(xmlProduct, "SuppliersProductCode")
 
-            objLine.ItemDescription = Me.GetElelementTextByTagName(xmlProduct, "Description")
-            objLine.ItemBarcode = Me.GetElelementTextByTagName(xmlProduct, "TradedUnitCode")
+            orderLine.ItemDescription = Me.GetElementTextByTagName(xmlProduct, "Description")
+            orderLine.ItemBarcode = Me.GetElementTextByTagName(xmlProduct, "TradedUnitCode")
 
-            xmlPrice = Me.GetElelementByTagName(xmlLine, "Price")
-            objLine.CaseQuantity = Me.GetElelementNumberByTagName(xmlPrice, "Units")
-            objLine.ItemUnitPrice = Me.GetElelementNumberByTagName(xmlPrice, "UnitPrice")
+            xmlPrice = Me.GetElementByTagName(xmlLine, "Price")
+            orderLine.CaseQuantity = Me.GetElementNumberByTagName(xmlPrice, "Units")
+            orderLine.ItemUnitPrice = Me.GetElementNumberByTagName(xmlPrice, "UnitPrice")
 
             'Line Quantity
-            objLine.LineQuantity = qty
+            orderLine.LineQuantity = qty
 
-            xmlLineTax = Me.GetElelementByTagName(xmlLine, "LineTax")
-            objLine.LineTaxValue = Me.GetElelementNumberByTagName(xmlLineTax, "TaxValue")
+            xmlLineTax = Me.GetElementByTagName(xmlLine, "LineTax")
+            orderLine.LineTaxValue = Me.GetElementNumberByTagName(xmlLineTax, "TaxValue")
             ' LineTotal is searched among all descendants of the line, so the first match in
             ' document order is used.
-            objLine.LineNetValue = Me.GetElelementNumberByTagName(xmlLine, "LineTotal")
-            objLine.TaxRate = Me.GetElelementNumberByTagName(xmlLineTax, "TaxRate")
+            orderLine.LineNetValue = Me.GetElementNumberByTagName(xmlLine, "LineTotal")
+            orderLine.TaxRate = Me.GetElementNumberByTagName(xmlLineTax, "TaxRate")
 
             'Add stock item info
-            objLine.FCStockItemID = 0
+            orderLine.FCStockItemID = 0
             newItem = False
             ' Item lookup and creation use the invoice header's supplier code and document
             ' number for credit lines too.
-            Dim stock As StockItem = Me.CreateStockItemObject(xmlProduct, objLine.LineNumber, order.FCSupplierCode, order.DocumentNumber, newItem)
+            Dim stock As StockItem = Me.CreateStockItemObject(xmlProduct, orderLine.LineNumber, order.FCSupplierCode, order.DocumentNumber, newItem)
             If stock IsNot Nothing Then
-                objLine.FCStockItemID = stock.FCStockItemID
+                orderLine.FCStockItemID = stock.FCStockItemID
                 If stock.NominalInfo IsNot Nothing Then
-                    objLine.IntegrationDepartment = stock.NominalInfo.IntegrationDepartment
-                    objLine.IntegrationSubDepartment = stock.NominalInfo.IntegrationSubDepartment
-                    objLine.IntegrationCostCentre = stock.NominalInfo.IntegrationCostCentre
+                    orderLine.IntegrationDepartment = stock.NominalInfo.IntegrationDepartment
+                    orderLine.IntegrationSubDepartment = stock.NominalInfo.IntegrationSubDepartment
+                    orderLine.IntegrationCostCentre = stock.NominalInfo.IntegrationCostCentre
                 End If
             End If
 
-            objLine.ModifiedBy = SecurityToken.Identity.Name
-            objLine.ModifiedDate = Date.Now
-            objLine.LoginName = SecurityToken.Identity.Name
+            orderLine.ModifiedBy = SecurityToken.Identity.Name
+            orderLine.ModifiedDate = Date.Now
+            orderLine.LoginName = SecurityToken.Identity.Name
 
-            objLine.Update()
+            orderLine.Update()
 
             ' A confirmation entry is raised only for items created during this import, not
             ' for items that already existed.
@@ -256,7 +256,7 @@ Public Class VALVIDORDeliveryFileImportManager
                                 stock,
                                 String.Empty,
                                 String.Empty,
-                                objLine.FCPurchaseOrderLineID)
+                                orderLine.FCPurchaseOrderLineID)
             End If
 
         Next
@@ -289,19 +289,19 @@ Public Class VALVIDORDeliveryFileImportManager
             End If
         Next
 
-        Dim xmlAmountDiscount As XmlElement = Me.GetElelementByTagName(xml, "AmountDiscount")
+        Dim xmlAmountDiscount As XmlElement = Me.GetElementByTagName(xml, "AmountDiscount")
         ' The file's discount amount is stored with its sign reversed and only on the invoice
         ' order. It takes no part in the checks below.
-        order.DocumentDiscount = -Me.GetElelementNumberByTagName(xmlAmountDiscount, "Amount")
+        order.DocumentDiscount = -Me.GetElementNumberByTagName(xmlAmountDiscount, "Amount")
 
         'Validate Order Level Totals:
         Dim calculatedNetValue As Double = order.TotalNetValue + orderReturn.TotalNetValue
         Dim calculatedTaxValue As Double = order.TotalTaxValue + orderReturn.TotalTaxValue
-        Dim invoiceTotal As XmlElement = Me.GetElelementByTagName(xml, "InvoiceTotal")
+        Dim invoiceTotal As XmlElement = Me.GetElementByTagName(xml, "InvoiceTotal")
 
-        Dim invoiceLines As Int32 = Me.GetElelementNumberByTagName(invoiceTotal, "NumberOfLines")
-        Dim invoiceNetValue As Double = Me.GetElelementNumberByTagName(invoiceTotal, "LineValueTotal")
-        Dim invoiceTaxValue As Double = Me.GetElelementNumberByTagName(invoiceTotal, "TaxTotal")
+        Dim invoiceLines As Int32 = Me.GetElementNumberByTagName(invoiceTotal, "NumberOfLines")
+        Dim invoiceNetValue As Double = Me.GetElementNumberByTagName(invoiceTotal, "LineValueTotal")
+        Dim invoiceTaxValue As Double = Me.GetElementNumberByTagName(invoiceTotal, "TaxTotal")
 
         Dim errorMsg As New System.Text.StringBuilder
 
@@ -323,17 +323,17 @@ Public Class VALVIDORDeliveryFileImportManager
 
         End If
 
-        Dim _orders As New PurchaseOrders
+        Dim orders As New PurchaseOrders
         ' A header left without lines is deleted instead of saved. If the invoice header is
         ' deleted, the document discount set above is dropped with it.
         If order.Lines.Count = 0 Then
-            _orders.Delete(order.FCPurchaseOrderID)
+            orders.Delete(order.FCPurchaseOrderID)
         Else
             order.Update()
         End If
 
         If orderReturn.Lines.Count = 0 Then
-            _orders.Delete(orderReturn.FCPurchaseOrderID)
+            orders.Delete(orderReturn.FCPurchaseOrderID)
         Else
             orderReturn.Update()
         End If
@@ -342,8 +342,8 @@ Public Class VALVIDORDeliveryFileImportManager
     ''' Both values use N2 format. For example: "Total Net Value mismatch, XML file: 1,234.50 -
     ''' Calculated: 1,233.90", with separators from the current culture.
     ''' </summary>
-    Private Function ValidateOrderTotals_BuildErrorMsg(value As String, xmlValue As Double, calculatedValue As Double) As Object
-        Return String.Format("{0} mismatch, XML file: {1} - Calculated: {2}", value, xmlValue.ToString("N2"), calculatedValue.ToString("N2"))
+    Private Function ValidateOrderTotals_BuildErrorMsg(caption As String, xmlValue As Double, calculatedValue As Double) As Object
+        Return String.Format("{0} mismatch, XML file: {1} - Calculated: {2}", caption, xmlValue.ToString("N2"), calculatedValue.ToString("N2"))
     End Function
 
 #End Region
@@ -353,10 +353,10 @@ Public Class VALVIDORDeliveryFileImportManager
 
         ' A missing product element throws here, outside the wrapper in the overload below, so
         ' it reaches the caller as a plain exception.
-        Dim tradedUnitCode As Object = Me.GetElelementTextByTagName(xmlProduct, "TradedUnitCode")
-        Dim consumerUnitCode As Object = Me.GetElelementTextByTagName(xmlProduct, "ConsumerUnitCode")
-        Dim productCode As Object = Me.GetElelementTextByTagName(xmlProduct, "SuppliersProductCode")
-        Dim prodDescription As Object = Me.GetElelementTextByTagName(xmlProduct, "Description")
+        Dim tradedUnitCode As Object = Me.GetElementTextByTagName(xmlProduct, "TradedUnitCode")
+        Dim consumerUnitCode As Object = Me.GetElementTextByTagName(xmlProduct, "ConsumerUnitCode")
+        Dim productCode As Object = Me.GetElementTextByTagName(xmlProduct, "SuppliersProductCode")
+        Dim prodDescription As Object = Me.GetElementTextByTagName(xmlProduct, "Description")
 
         Return CreateStockItemObject(lineNo, tradedUnitCode, consumerUnitCode, productCode, prodDescription,
                               supplierCode, transactionNumber, appendConfirmationNewItem)
@@ -439,7 +439,7 @@ Public Class VALVIDORDeliveryFileImportManager
                 With RetVal
                     .CompanyID = Obtaza.Connect.Component.ActiveCompanyId
                     .SupplierItemCode = supplierProductCode
-                    .SupplierItemDescription = supplierProductDescription.ToString.Trim
+                    .SupplierItemDescription = supplierProductDescription.Trim
                     .SourceID = Obtaza.Connect.Franchise.PersistentObjects.FCStockItemSourceEnum.Delivery
                     .FCSupplierCode = supplierCode
                     .FCNominalAccountID = 0
@@ -474,10 +474,10 @@ Public Class VALVIDORDeliveryFileImportManager
     ''' message. The first call's line number is kept.
     ''' </summary>
     Protected Sub AppendSuppInvoiceWarning(lineNo As Integer, supplierCode As String, tranNumber As String, warningMessage As String)
-        For Each WarningItem As SuppInvoiceMangerWarning In Me._warnings
-            If WarningItem.SupplierCode = supplierCode.ToString.Trim And WarningItem.DocumentNumber = tranNumber.ToString.Trim Then
-                If WarningItem.Message <> warningMessage Then
-                    WarningItem.AppendMessage(warningMessage)
+        For Each warning As SuppInvoiceMangerWarning In Me._warnings
+            If warning.SupplierCode = supplierCode.Trim And warning.DocumentNumber = tranNumber.Trim Then
+                If warning.Message <> warningMessage Then
+                    warning.AppendMessage(warningMessage)
                 End If
                 Return
             End If
@@ -489,7 +489,7 @@ Public Class VALVIDORDeliveryFileImportManager
     ''' Searches all descendants, not just direct children, and returns the first match in
     ''' document order. A missing tag throws with the tag name, which fails the file.
     ''' </summary>
-    Private Function GetElelementByTagName(xml As XmlDocument, tagName As String) As XmlElement
+    Private Function GetElementByTagName(xml As XmlDocument, tagName As String) As XmlElement
 
         Dim xmlnodes As XmlNodeList = xml.GetElementsByTagName(tagName)
         If xmlnodes.Count = 0 Then
@@ -498,7 +498,7 @@ Public Class VALVIDORDeliveryFileImportManager
             Return xmlnodes(0)
         End If
     End Function
-    Private Function GetElelementByTagName(xml As XmlElement, tagName As String) As XmlElement
+    Private Function GetElementByTagName(xml As XmlElement, tagName As String) As XmlElement
 
         Dim xmlnodes As XmlNodeList = xml.GetElementsByTagName(tagName)
         If xmlnodes.Count = 0 Then
@@ -507,7 +507,7 @@ Public Class VALVIDORDeliveryFileImportManager
             Return xmlnodes(0)
         End If
     End Function
-    Private Function GetElelementTextByTagName(xml As XmlElement, tagName As String) As String
+    Private Function GetElementTextByTagName(xml As XmlElement, tagName As String) As String
         Dim xmlnodes As XmlNodeList = xml.GetElementsByTagName(tagName)
         If xmlnodes.Count = 0 Then
             Throw New Exception(String.Format("XML Element [{0}] not found in document!", tagName))
@@ -519,7 +519,7 @@ Public Class VALVIDORDeliveryFileImportManager
     ''' Blank or whitespace-only text reads as 0. Any other text is parsed with the current
     ''' culture, and non-numeric text throws.
     ''' </summary>
-    Private Function GetElelementNumberByTagName(xml As XmlElement, tagName As String) As Double
+    Private Function GetElementNumberByTagName(xml As XmlElement, tagName As String) As Double
         Dim xmlnodes As XmlNodeList = xml.GetElementsByTagName(tagName)
         If xmlnodes.Count = 0 Then
             Throw New Exception(String.Format("XML Element [{0}] not found in document!", tagName))
@@ -536,11 +536,11 @@ Public Class VALVIDORDeliveryFileImportManager
     ''' <summary>
     ''' Uses the first supplier that matches. With no match, the whole file fails.
     ''' </summary>
-    Private Function GetSupplierMapping(valvidorDeliveryPartyName As String) As Supplier
+    Private Function GetSupplierMapping(valvidorDeliveryPartyCode As String) As Supplier
         Dim oSupplier As New Suppliers
-        If Not oSupplier.LoadByVALVIDORDeliveryPartyCode(valvidorDeliveryPartyName) Then
+        If Not oSupplier.LoadByVALVIDORDeliveryPartyCode(valvidorDeliveryPartyCode) Then
             Throw New Exception(
-                String.Format("Supplier not found on Connect database for VALVIDOR Delivery Party Reference: {0}!", valvidorDeliveryPartyName))
+                String.Format("Supplier not found on Connect database for VALVIDOR Delivery Party Reference: {0}!", valvidorDeliveryPartyCode))
         Else
             Return oSupplier.Item(0)
         End If

@@ -127,7 +127,7 @@ Public Class VALVIDORImportManager
 
                     ' Rows count for this shop if either its main or its alternative account
                     ' number matches, ignoring case. Other shops' rows are skipped entirely.
-                    If Component.ParameterInfo.ClientAccountNo.ToLower <> shop.ToString.ToLower And Component.ParameterInfo.AlternativeClientAccountNo.ToLower <> shop.ToString.ToLower Then
+                    If Component.ParameterInfo.ClientAccountNo.ToLower <> shop And Component.ParameterInfo.AlternativeClientAccountNo.ToLower <> shop Then
                         If _otherShops.Contains(shop) Then Continue For
                         _otherShops.Add(shop)
                         _warnings.Add(New DTSWarning(row(VALVIDOR_SupplierCode), "One or more", String.Format("This file contains one or more documents for shop: {0}", shop)))
@@ -252,9 +252,9 @@ Public Class VALVIDORImportManager
                                         String.Format("{0} Supplier Code: '{1}' [{2}] was not found in Connect database!", Component.IntegratedSupplierSystemName, row(VALVIDOR_SupplierCode), row(VALVIDOR_SupplierName)))
             End If
 
-            Dim x As InvoiceCredit = _supplierInvoice.Documents.AddNew
+            Dim newDocument As InvoiceCredit = _supplierInvoice.Documents.AddNew
 
-            With x
+            With newDocument
                 .DocumentType = documentType
                 .FCSupplierCode = oSuppliers(0).FCSupplierCode
                 .CompanyID = Component.ActiveCompanyId
@@ -293,13 +293,13 @@ Public Class VALVIDORImportManager
             ' because this runs only when the document is first created.
             With _supplierInvoice
                 'Add the invoice net and tax value to the audit values at supplier invoice level
-                .TotalNetValue += x.TotalNetValue
+                .TotalNetValue += newDocument.TotalNetValue
                 .TotalAllowance += ValueToDecimal(row(VALVIDOR_TotalAllowance))
-                .TotalTaxValue += x.TotalTaxValue
+                .TotalTaxValue += newDocument.TotalTaxValue
 
             End With
 
-            Return x
+            Return newDocument
 
         Catch ex As Exception
             ThrowSuppInvoiceError(row, row(VALVIDOR_SupplierCode), row(VALVIDOR_TransactionNumber), ex.Message)
@@ -398,7 +398,7 @@ Public Class VALVIDORImportManager
 
                 ' Must run before the tax code lookup, which reads .TaxRate, and before the sign
                 ' checks, which read LineGrossValue.
-                AssignVALVIDORLineValues_v3(oInvoiceLine, row)
+                AssignVALVIDORLineValues(oInvoiceLine, row)
 
                 'TaxCode assignment
                 .TaxCode = String.Empty
@@ -442,7 +442,7 @@ Public Class VALVIDORImportManager
 
     End Sub
 
-    Private Sub AssignVALVIDORLineValues_v3(ByVal oLine As InvoiceCreditLine, ByVal row As DataRow)
+    Private Sub AssignVALVIDORLineValues(ByVal oLine As InvoiceCreditLine, ByVal row As DataRow)
 
         Dim taxRate As Decimal = ValueToDecimal(row(VALVIDOR_VATRate))
         Dim netPrice As Decimal = ValueToDecimal(row(VALVIDOR_NetPrice))
@@ -500,16 +500,16 @@ Public Class VALVIDORImportManager
             ' an allowance of 12.50 against line discounts of 10.00 leaves 2.50 as the document
             ' discount.
             Dim documentDiscount As Decimal = Math.Round(ValueToDecimal([document].Tag), 2)
-            Dim lineDiscountValue As Decimal = 0
+            Dim totalLineDiscountValue As Decimal = 0
 
             For Each oLine As InvoiceCreditLine In document.Lines
-                lineDiscountValue += oLine.LineDiscountValue
+                totalLineDiscountValue += oLine.LineDiscountValue
             Next
 
-            [document].TotalLineDiscountValue = lineDiscountValue
+            [document].TotalLineDiscountValue = totalLineDiscountValue
 
-            If documentDiscount <> lineDiscountValue Then
-                [document].DocumentDiscount = documentDiscount - lineDiscountValue
+            If documentDiscount <> totalLineDiscountValue Then
+                [document].DocumentDiscount = documentDiscount - totalLineDiscountValue
             Else
                 [document].DocumentDiscount = 0
             End If
