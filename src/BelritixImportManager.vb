@@ -75,17 +75,17 @@ Public Class BelritixImportManager
         Try
             Connect.Component.DataServer.BeginTransaction()
             Dim oCurrentInvoice As InvoiceCredit = Nothing 'this is a tag to group the lines.
-            Dim iRowCount As Integer = _dataSource.Rows.Count
+            Dim rowCount As Integer = _dataSource.Rows.Count
             Dim row As DataRow = Nothing
 
             'read and validate the header then start processing detail lines
             GetHeaderInfo(_dataSource.Rows(0))
 
             ' Row 0 is the H record, so detail processing starts at row 1.
-            For iCount As Integer = 1 To iRowCount - 1
+            For rowIndex As Integer = 1 To rowCount - 1
                 Try
-                    row = _dataSource.Rows(iCount)
-                    Dim lineIdentifier As String = row(0).ToString().Trim.ToUpper()
+                    row = _dataSource.Rows(rowIndex)
+                    Dim lineIdentifier As String = row(Belritix_LineIdentifier).ToString().Trim.ToUpper()
 
                     If (lineIdentifier = "S") Then 'Supplier Invoice Header
                         ' A new S record closes the previous document, so its header, line
@@ -97,9 +97,9 @@ Public Class BelritixImportManager
                         End If
 
                         ' Column 6 is the supplier code on an S record.
-                        If row.IsNull(6) Then
+                        If row.IsNull(Belritix_SSupplierCode) Then
                             Dim sDocumentNumber As String = "Unknown"
-                            If Not row.IsNull(5) Then sDocumentNumber = CStr(row(5))
+                            If Not row.IsNull(Belritix_SDocumentNo) Then sDocumentNumber = CStr(row(Belritix_SDocumentNo))
                             ThrowSuppInvoiceError(
                                 row,
                                 "Unknown",
@@ -128,7 +128,7 @@ Public Class BelritixImportManager
                 Catch ex As Exception
                     Throw ex
                 End Try
-                RaiseStepProcessEvent(oEventArgs, iCount + 1, iRowCount)
+                RaiseStepProcessEvent(oEventArgs, rowIndex + 1, rowCount)
             Next
 
             ' The last document has no following S record to close it, so it is settled here.
@@ -159,7 +159,7 @@ Public Class BelritixImportManager
     'reads the header info , retrieve the Document info extends SupplierInovice Object 
     Private Sub GetHeaderInfo(ByVal row As DataRow)
         ' The first row must be an H record, in upper or lower case.
-        If row(0).ToString.ToLower.Trim <> "h" Then Throw New Exception(String.Format("Invalid Line Identifier for line 1, expected 'H', found: {0}", row(0).ToString()))
+        If row(Belritix_LineIdentifier).ToString.ToLower.Trim <> "h" Then Throw New Exception(String.Format("Invalid Line Identifier for line 1, expected 'H', found: {0}", row(Belritix_LineIdentifier).ToString()))
         Dim weekNumber As String = GetWeekNumber(ConvertDateTime(CType(row(Belritix_HDocumentDate), String)))
 
         'get the document type from the header
@@ -183,7 +183,7 @@ Public Class BelritixImportManager
             If Not oSuppliers.LoadByVALVIDORSupplierCode(CType(row(Belritix_SSupplierCode), String)) Then
                 Me.ThrowSuppInvoiceError(row, CType(row(Belritix_SSupplierCode), String), CType(row(Belritix_SDocumentNo), String),
                     String.Format("{0} Supplier Code: '{1}' [{2}] was not found in Connect database!",
-                    Connect.Component.IntegratedSupplierSystemName, row(Belritix_SSupplierCode), row(1)))
+                    Connect.Component.IntegratedSupplierSystemName, row(Belritix_SSupplierCode), row(Belritix_SSupplierName)))
             End If
 
             Dim oNew As InvoiceCredit = _supplierInvoice.Documents.AddNew()
@@ -263,11 +263,10 @@ Public Class BelritixImportManager
                 .TaxRate = .TaxRate / 100
 
                 Dim lineValue As Decimal = Convert.ToDecimal(row(Belritix_DNetPrice))
-                Dim LineDiscount As Decimal = 0
                 ' Net value arrives in hundredths, so 1299 becomes 12.99.
                 lineValue = lineValue / 100
                 .LineNetValue = lineValue
-                .LineDiscountValue = LineDiscount
+                .LineDiscountValue = 0
                 .LineDiscountPercent = 0
                 ' Tax is net times the already scaled rate over 100, unrounded: net 12.99 at
                 ' rate 20 gives 2.598.

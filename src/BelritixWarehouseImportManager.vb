@@ -57,7 +57,7 @@ Public Class BelritixWarehouseImportManager
             'validate that the warehouse supplier code has been set up
             ValidateWarehouseSupplier()
             ' This is read only after validation, so it is non-empty and matches a known supplier.
-            _warehouseSupplierCode = CType(Component.ParameterInfo, PersistentFCParameter).WarehouseSupplierCode
+            _warehouseSupplierCode = Component.ParameterInfo.WarehouseSupplierCode
             Dim document As InvoiceCredit = Nothing
             Dim rowCount As Integer = _dataSource.Rows.Count
             Dim currentRow As DataRow = Nothing
@@ -68,10 +68,10 @@ Public Class BelritixWarehouseImportManager
                     If rowIndex = 0 Then
                         ' Column 1 of the first row is read whatever that row's type is, so the
                         ' file is expected to begin with a header line.
-                        CreateVALVIDORInvoiceObject(currentRow.Item(1).ToString, GetWeekNumber(_invoiceDate))
+                        CreateVALVIDORInvoiceObject(currentRow.Item(Belritix_HClientCode).ToString, GetWeekNumber(_invoiceDate))
                     End If
 
-                    Select Case currentRow.Item(0).ToString.Trim.ToUpper
+                    Select Case currentRow.Item(Belritix_LineIdentifier).ToString.Trim.ToUpper
                         Case "H"
                             document = CreateInvoiceCreditHeader(currentRow)
                         Case "D"
@@ -81,7 +81,7 @@ Public Class BelritixWarehouseImportManager
                             If document Is Nothing Then Throw New Exception("File format error: Trailer line encountered before header line!")
                             ValidateAndUpdate(document, currentRow)
                         Case Else
-                            Throw New Exception(String.Format("Invalid Line Identifier expected 'S', 'D' or 'T', found: {0}", currentRow.Item(0).ToString.Trim.ToUpper))
+                            Throw New Exception(String.Format("Invalid Line Identifier expected 'S', 'D' or 'T', found: {0}", currentRow.Item(Belritix_LineIdentifier).ToString.Trim.ToUpper))
                     End Select
                 Catch siWarning As SuppInvoiceMangerWarning
                     _warnings.Add(siWarning)
@@ -154,7 +154,7 @@ Public Class BelritixWarehouseImportManager
         Try
             Dim newItemCreated As Boolean = False
 
-            With CType(oInvoice.Lines.AddNew(), InvoiceCreditLine)
+            With oInvoice.Lines.AddNew()
                 .FCInvoiceCreditID = oInvoice.FCInvoiceCreditID
 
                 'reject barcodes in scientific notation
@@ -173,7 +173,7 @@ Public Class BelritixWarehouseImportManager
                     row(Belritix_DBarcode) = row(Belritix_DBarcode).ToString.Substring(1)
                 End If
 
-                If row(3).ToString.Trim.StartsWith("0") = True Then
+                If row(Belritix_RetailBarcode).ToString.Trim.StartsWith("0") = True Then
                     row(Belritix_RetailBarcode) = row(Belritix_RetailBarcode).ToString.Substring(1)
                 End If
 
@@ -208,12 +208,11 @@ Public Class BelritixWarehouseImportManager
                 .TaxRate /= 100
 
                 Dim lineNetValue As Decimal = Convert.ToDecimal(row(Belritix_DNetPrice))
-                Dim discountValue As Decimal = 0.0
                 ' The file holds net values in pence, so 1599 becomes 15.99.
                 lineNetValue = lineNetValue / 100
 
                 .LineNetValue = lineNetValue
-                .LineDiscountValue = discountValue
+                .LineDiscountValue = 0
                 .LineDiscountPercent = 0
                 .LineTaxValue = ((.LineNetValue - .LineDiscountValue) * (.TaxRate / 100))
 
@@ -249,7 +248,7 @@ Public Class BelritixWarehouseImportManager
                 End If
             End With
         Catch ex As Exception
-            ThrowSuppInvoiceError(row, oInvoice.FCSupplierCode, CStr(oInvoice.DocumentNumber), ex.Message)
+            ThrowSuppInvoiceError(row, oInvoice.FCSupplierCode, oInvoice.DocumentNumber, ex.Message)
         End Try
     End Sub
 
@@ -288,11 +287,11 @@ Public Class BelritixWarehouseImportManager
     End Function
 
     Private Sub ValidateWarehouseSupplier()
-        If String.IsNullOrEmpty(CType(Component.ParameterInfo, Obtaza.Connect.Franchise.PersistentObjects.PersistentFCParameter).WarehouseSupplierCode) Then
+        If String.IsNullOrEmpty(Component.ParameterInfo.WarehouseSupplierCode) Then
             Throw New Exception("Warehouse supplier code has not been specified on Parameters, please open your Shop Setting and specify a valid Warehouse supplier code!")
         End If
 
-        If Not New Suppliers().LoadByFCSupplierCode(CType(Component.ParameterInfo, Obtaza.Connect.Franchise.PersistentObjects.PersistentFCParameter).WarehouseSupplierCode) Then
+        If Not New Suppliers().LoadByFCSupplierCode(Component.ParameterInfo.WarehouseSupplierCode) Then
             Throw New Exception("The Warehouse supplier code specified on Parameters is not valid, please open your Shop Setting and specify a valid Warehouse supplier code!")
         End If
     End Sub

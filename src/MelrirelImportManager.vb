@@ -38,7 +38,7 @@ Public Class MelrirelImportManager
 
     Public Overrides ReadOnly Property ProgressFormDescription() As String
         Get
-            Return String.Format("Please wait while the program imports and validates the information from source files")
+            Return "Please wait while the program imports and validates the information from source files"
         End Get
     End Property
 
@@ -158,7 +158,7 @@ Public Class MelrirelImportManager
         Next fileHeader
 
 
-        ' If no erros, then archive them
+        ' If no errors, then archive them
         If Not Me.HasErrors Then
             Me.MoveFileToArchive(MyFile.Join(_filePath, _fileName_Header))
             Me.MoveFileToArchive(MyFile.Join(_filePath, _fileName_Lines))
@@ -171,8 +171,8 @@ Public Class MelrirelImportManager
 
         ' The client code must match, ignoring case, either the main or the alternative
         ' account number. The message shows only the main one.
-        If Not (Obtaza.Connect.Franchise.Component.ParameterInfo.ClientAccountNo.ToLower = fileHeader.H_ClientCode.ToString.ToLower) And
-               Not (Obtaza.Connect.Franchise.Component.ParameterInfo.AlternativeClientAccountNo.ToLower = fileHeader.H_ClientCode.ToString.ToLower) Then
+        If Not (Obtaza.Connect.Franchise.Component.ParameterInfo.ClientAccountNo.ToLower = fileHeader.H_ClientCode.ToLower) And
+               Not (Obtaza.Connect.Franchise.Component.ParameterInfo.AlternativeClientAccountNo.ToLower = fileHeader.H_ClientCode.ToLower) Then
             Throw New Exception(String.Format("Client code in file: '{0}' do not match with current company client code: {1}!", fileHeader.H_ClientCode, Obtaza.Connect.Franchise.Component.ParameterInfo.ClientAccountNo))
         End If
 
@@ -210,7 +210,7 @@ Public Class MelrirelImportManager
                     Continue For
                 End If
 
-                If Me.IgnoreCode(fileLine.L_ItemCode) Then
+                If Me.IsIgnoredCode(fileLine.L_ItemCode) Then
                     Continue For
                 End If
 
@@ -240,8 +240,8 @@ Public Class MelrirelImportManager
     Private Sub CreateInvoiceCredit(ByVal suppInvoice As SupplierInvoice, ByVal fileHeader As MelrirelFileLineParser)
         ' even if there are multiple lines, we add only one Invoice header object
         If suppInvoice.Documents.Count = 0 Then
-            Dim allSuppliers As New Suppliers
-            If Not allSuppliers.LoadByVALVIDORSupplierCode(fileHeader.H_SupplierCode) Then
+            Dim matchingSuppliers As New Suppliers
+            If Not matchingSuppliers.LoadByVALVIDORSupplierCode(fileHeader.H_SupplierCode) Then
                 Throw New Exception(String.Format("{0} Supplier Code: '{1}' was not found in Connect database!", Obtaza.Connect.Component.IntegratedSupplierSystemName, fileHeader.H_SupplierCode))
             End If
 
@@ -249,7 +249,7 @@ Public Class MelrirelImportManager
             invoiceCredit = suppInvoice.Documents.AddNew
             invoiceCredit.CompanyID = Obtaza.Connect.Component.ActiveCompanyId
 
-            invoiceCredit.FCSupplierCode = allSuppliers(0).FCSupplierCode
+            invoiceCredit.FCSupplierCode = matchingSuppliers(0).FCSupplierCode
             invoiceCredit.WeekNumber = fileHeader.H_WeekNo
 
             ' Only an order type starting with "I" is an invoice; any other first character
@@ -274,7 +274,7 @@ Public Class MelrirelImportManager
     Private Sub PopulateInvoiceCredit(ByVal suppInvoice As SupplierInvoice, ByVal fileHeader As MelrirelFileLineParser, ByVal fileLine As MelrirelFileLineParser)
 
         ' All lines go onto the first document, the only one CreateInvoiceCredit adds.
-        Dim invoiceLine As InvoiceCreditLine = CType(suppInvoice.Documents(0).Lines.AddNew, InvoiceCreditLine)
+        Dim invoiceLine As InvoiceCreditLine = suppInvoice.Documents(0).Lines.AddNew()
 
 
         ' CreateStockItemObject returns Nothing on any failure. The line is still imported
@@ -422,7 +422,7 @@ Public Class MelrirelImportManager
 
 #End Region
 
-    Private Function IgnoreCode(ByVal code As String) As Boolean
+    Private Function IsIgnoredCode(ByVal code As String) As Boolean
         If (Me._ignoreCodes Is Nothing) Then
             ' The list is read once per manager and split on commas only. Entries must match
             ' item codes exactly, including case and spaces.
@@ -486,19 +486,19 @@ Public Class MelrirelImportManager
                 Return Nothing
             End If
 
-            Dim allSuppliers As New Suppliers
+            Dim matchingSuppliers As New Suppliers
             ' The wholesaler supplier code is swapped for the local supplier code when found.
             ' Otherwise the file's code is stored as is.
-            If allSuppliers.LoadByVALVIDORSupplierCode(supplierCode) Then
-                supplierCode = allSuppliers(0).FCSupplierCode
+            If matchingSuppliers.LoadByVALVIDORSupplierCode(supplierCode) Then
+                supplierCode = matchingSuppliers(0).FCSupplierCode
             End If
             ' Create the new stockitem
             Dim myStockItem As StockItem = New StockItems().AddNew
             With myStockItem
                 .CompanyID = Obtaza.Connect.Component.ActiveCompanyId
                 .SupplierItemCode = supplierProductCode
-                .SupplierItemDescription = supplierProductDescription.ToString.Trim
-                .SourceID = 1
+                .SupplierItemDescription = supplierProductDescription.Trim
+                .SourceID = FCStockItemSourceEnum.Supplier
                 .FCSupplierCode = supplierCode
                 .FCNominalAccountID = 0
 
@@ -507,10 +507,10 @@ Public Class MelrirelImportManager
                 ' both are empty, the barcode is empty with type 2.
                 If Not String.IsNullOrEmpty(supplierBarCode) Then
                     .BarCode = supplierBarCode
-                    .BarCodeTypeID = 1
+                    .BarCodeTypeID = FCStockItemBarCodeType.SupplierBarCode
                 Else
                     .BarCode = supplierBarCode2
-                    .BarCodeTypeID = 2
+                    .BarCodeTypeID = FCStockItemBarCodeType.SupplierProductCode
                 End If
 
                 .LoginName = Obtaza.Connect.Component.SecurityToken.Identity.Name

@@ -75,47 +75,47 @@ Public Class MusgravesImportManager
             Next
 
             '-- Get only the header lines
-            Dim vIn As DataView = New DataView(_dataSource)
-            vIn.RowFilter = "F0='H'"
+            Dim headerView As DataView = New DataView(_dataSource)
+            headerView.RowFilter = "F0='H'"
 
             '-- Create VALVIDORInvoice objects and set them into _VALVIDOR_Invoice object
-            CreateVALVIDORInvoiceObject(vIn(0).Row(FIELD_H_CLIENT_CODE), GetWeekNumber(_invoiceDate))
+            CreateVALVIDORInvoiceObject(headerView(0).Row(FIELD_H_CLIENT_CODE), GetWeekNumber(_invoiceDate))
 
             '-- Loop through the Header lines of the text file
-            For intC As Integer = 0 To vIn.Count - 1
-                Dim dvRow As DataRowView = vIn.Item(intC)
+            For headerIndex As Integer = 0 To headerView.Count - 1
+                Dim headerRow As DataRowView = headerView.Item(headerIndex)
                 Try
-                    Dim sCompanyCode = CType(dvRow.Row(FIELD_H_CLIENT_CODE), String)
+                    Dim clientCode = CType(headerRow.Row(FIELD_H_CLIENT_CODE), String)
 
                     ' The client code is compared case-insensitively against both the main and the
                     ' alternative account number. A header matching neither is skipped without
                     ' being reported.
-                    If (((CType(ParameterInfo, PersistentFCParameter).ClientAccountNo.ToLower() <> sCompanyCode.ToLower()) And _
-                        (CType(ParameterInfo, PersistentFCParameter).AlternativeClientAccountNo.ToLower() <> sCompanyCode.ToLower()))) Then
+                    If (((ParameterInfo.ClientAccountNo.ToLower() <> clientCode.ToLower()) And _
+                        (ParameterInfo.AlternativeClientAccountNo.ToLower() <> clientCode.ToLower()))) Then
 
                         Continue For    '-- This line is not for the current system
                     End If
 
 
-                    Dim vLIn As DataView = New DataView(_dataSource)
+                    Dim lineView As DataView = New DataView(_dataSource)
                     ' The key column was added without a type, so it holds strings and the filter
                     ' compares it as quoted text.
-                    vLIn.RowFilter = String.Format("F0='L' and Key='{0}'", dvRow.Row(FIELD_KEY))
+                    lineView.RowFilter = String.Format("F0='L' and Key='{0}'", headerRow.Row(FIELD_KEY))
 
-                    Dim invoiceCredit As InvoiceCredit = CreateInvoiceCreditHeader(dvRow.Row)
+                    Dim invoiceCredit As InvoiceCredit = CreateInvoiceCreditHeader(headerRow.Row)
                     ' Nothing assigned to a Decimal is 0, so the total starts at zero.
                     Dim drsTotalValue As Decimal = Nothing
                     
                     '-- Loop through the Line lines of the text file
-                    For Each dvLRow As DataRowView In vLIn
+                    For Each lineRow As DataRowView In lineView
                         '-- Write invoice line
-                        AppendInvoiceLineItem(invoiceCredit, dvLRow.Row)
+                        AppendInvoiceLineItem(invoiceCredit, lineRow.Row)
 
                         '-- GET THE DATA FOR THE DRS DOCUMENT IF ANY
-                        If (dvLRow.Row.Table.Columns.Contains(FIELD_SUPPLIER_CODE)) Then
-                            Dim drsQty As Decimal = ValueToDecimal(dvLRow.Row(FIELD_QUANTITY))
-                            Dim drsPrice As Decimal = ValueToDecimal(dvLRow.Row(FIELD_SUPPLIER_CODE))
-                            Dim drsRate As Decimal = ValueToDecimal(dvLRow.Row(FIELD_LINE_DRS_PRICE))
+                        If (lineRow.Row.Table.Columns.Contains(FIELD_SUPPLIER_CODE)) Then
+                            Dim drsQty As Decimal = ValueToDecimal(lineRow.Row(FIELD_QUANTITY))
+                            Dim drsPrice As Decimal = ValueToDecimal(lineRow.Row(FIELD_SUPPLIER_CODE))
+                            Dim drsRate As Decimal = ValueToDecimal(lineRow.Row(FIELD_LINE_DRS_PRICE))
                             ' Each line adds the product of three parsed values. For example, 6 ×
                             ' 0.15 × 1 adds 0.90, and a blank field adds nothing because it parses
                             ' as 0.
@@ -124,10 +124,10 @@ Public Class MusgravesImportManager
                     Next
 
                     '-- Create the DRS invoice credit object if we have any DRS line
-                    If ((vLIn.Count > 0) And (drsTotalValue <> 0)) Then
+                    If ((lineView.Count > 0) And (drsTotalValue <> 0)) Then
                         ' One deposit line is added per document, carrying the summed value. The
                         ' first line row supplies its remaining data.
-                        AddDRSDocumentLine(invoiceCredit, vLIn.Item(0).Row, drsTotalValue, invoiceCredit.DocumentNumber)
+                        AddDRSDocumentLine(invoiceCredit, lineView.Item(0).Row, drsTotalValue, invoiceCredit.DocumentNumber)
                     End If
                     '-- END DRS
                     invoiceCredit.RecalculateTotals()
@@ -147,14 +147,14 @@ Public Class MusgravesImportManager
                     ' loop.
                     AppendSuppInvoiceException(siex)
                 Catch ex As Exception
-                    AppendSuppInvoiceException(New SuppInvoiceMangerException(dvRow.Row.Table.Rows.IndexOf(dvRow.Row), _
-                        dvRow.Row(FIELD_SUPPLIER_CODE), _
-                        dvRow.Row(FIELD_DOC_NUMBER), _
+                    AppendSuppInvoiceException(New SuppInvoiceMangerException(headerRow.Row.Table.Rows.IndexOf(headerRow.Row), _
+                        headerRow.Row(FIELD_SUPPLIER_CODE), _
+                        headerRow.Row(FIELD_DOC_NUMBER), _
                         ex))
                 End Try
 
                 ' Progress counts every header row, including those skipped for another client.
-                RaiseStepProcessEvent(args, intC + 1, vIn.Count)
+                RaiseStepProcessEvent(args, headerIndex + 1, headerView.Count)
 
             Next
 
@@ -235,9 +235,9 @@ Public Class MusgravesImportManager
         Try
 
             '-- Create a InvoiceCredit
-            Dim InvC As InvoiceCredit = CType(_supplierInvoice.Documents.AddNew, InvoiceCredit)
+            Dim invoiceCredit As InvoiceCredit = _supplierInvoice.Documents.AddNew()
 
-            With InvC
+            With invoiceCredit
 
                 .FCSupplierInvoiceID = _supplierInvoice.FCSupplierInvoiceID
                 ' Only type "380" becomes an invoice; any other value is imported as a credit.
@@ -277,7 +277,7 @@ Public Class MusgravesImportManager
             End With
 
             '-- Return a new InvoiceCredit object
-            CreateInvoiceCreditHeader = InvC
+            CreateInvoiceCreditHeader = invoiceCredit
 
 
         Catch ex As Exception
@@ -297,7 +297,7 @@ Public Class MusgravesImportManager
     Private Sub AppendInvoiceLineItem(ByVal oInvoice As InvoiceCredit, ByVal row As DataRow)
 
         Try
-            Dim invLine As InvoiceCreditLine = CType(oInvoice.Lines.AddNew(), InvoiceCreditLine)
+            Dim invLine As InvoiceCreditLine = oInvoice.Lines.AddNew()
 
             invLine.FCInvoiceCreditID = oInvoice.FCInvoiceCreditID
 
@@ -378,7 +378,7 @@ Public Class MusgravesImportManager
     Private Function FindStockItem(ByVal itemBarCode As String, Optional ByVal supplierCode As String = "")
 
         Dim sSql As New StringBuilder
-        sSql.AppendLine(String.Format("select    *"))
+        sSql.AppendLine("select    *")
         sSql.AppendLine(String.Format("from      {0}", "[FCStockItem2]"))
         sSql.AppendLine(String.Format("where     {0} = {1}", "CompanyID", ActiveCompany.CompanyID))
         sSql.AppendLine(String.Format("and       {0} = '{1}'", "BarCode", SqlText(itemBarCode)))
@@ -401,7 +401,7 @@ Public Class MusgravesImportManager
     Private Function FindStockItemByCode(ByVal itemCode As String, Optional ByVal supplierCode As String = "")
 
         Dim sSql As New StringBuilder
-        sSql.AppendLine(String.Format("select    *"))
+        sSql.AppendLine("select    *")
         sSql.AppendLine(String.Format("from      {0}", "[FCStockItem2]"))
         sSql.AppendLine(String.Format("where     {0} = {1}", "CompanyID", ActiveCompany.CompanyID))
         sSql.AppendLine(String.Format("and       {0} = '{1}'", "ItemCode", SqlText(itemCode)))
@@ -421,7 +421,7 @@ Public Class MusgravesImportManager
     Private Function FindStockItemBySupplierCode(ByVal itemCode As String, Optional ByVal supplierCode As String = "")
 
         Dim sSql As New StringBuilder
-        sSql.AppendLine(String.Format("select    *"))
+        sSql.AppendLine("select    *")
         sSql.AppendLine(String.Format("from      {0}", "[FCStockItem2]"))
         sSql.AppendLine(String.Format("where     {0} = {1}", "CompanyID", ActiveCompany.CompanyID))
         sSql.AppendLine(String.Format("and       {0} = '{1}'", "SupplierItemCode", SqlText(itemCode)))
@@ -452,7 +452,7 @@ Public Class MusgravesImportManager
     Private Function AddStockItem(ByVal barCode As String, ByVal itemCode As String, ByVal itemDescription As String, ByVal supplierCode As String)
         '-- Create new stock item with the given paramaters
 
-        Dim newStockItem As StockItem = CType(New StockItems().AddNew, StockItem)
+        Dim newStockItem As StockItem = New StockItems().AddNew()
 
         newStockItem.CompanyID = ActiveCompany.CompanyID
         newStockItem.Source = FCStockItemSourceEnum.Foodmarket_Shrinkwrap

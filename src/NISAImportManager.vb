@@ -82,8 +82,8 @@ Public Class NISAImportManager
 			End If
 
 			'create text reader and read the data source
-			Dim rf As New CSVFileReader(_sourceFileColumnCount)
-			_dataSource = rf.ReadFile(_sourceFileName, , , containsHeader)
+			Dim reader As New CSVFileReader(_sourceFileColumnCount)
+			_dataSource = reader.ReadFile(_sourceFileName, , , containsHeader)
 			If _dataSource.Rows.Count = 0 Then
 				Throw New Exception("File is empty!")
 			End If
@@ -128,26 +128,26 @@ Public Class NISAImportManager
 		Try
 			' This is created once before the loop, and each saved document's totals are added
 			' to it.
-			CreateVALVIDORInvoiceObject(CType(ParameterInfo, PersistentFCParameter).ClientAccountNo, GetWeekNumber(_invoiceDate), True)
-			Dim dvd As New DataView(_dataSource)
+			CreateVALVIDORInvoiceObject(ParameterInfo.ClientAccountNo, GetWeekNumber(_invoiceDate), True)
+			Dim headerView As New DataView(_dataSource)
 
-			dvd.RowFilter = "F2='H'"
-			For i As Integer = 0 To dvd.Count - 1
-				Dim dr As DataRowView = dvd(i)
+			headerView.RowFilter = "F2='H'"
+			For i As Integer = 0 To headerView.Count - 1
+				Dim headerRow As DataRowView = headerView(i)
 
 				' Each header row gets its own transaction, so a failing document rolls back
 				' only itself.
 				Try
 					DataServer.BeginTransaction()
 
-					Dim dv As New DataView(_dataSource)
+					Dim lineView As New DataView(_dataSource)
 					' Lines are matched on document type, shop code and document number.
-					dv.RowFilter = String.Format("F2='D' and F1='{0}' and F3='{1}' and F4='{2}'", EscapeSqlValue(dr.Row(FIELD_DOC_TYPE).ToString), EscapeSqlValue(dr.Row(FIELD_SHOP_CODE).ToString), EscapeSqlValue(dr.Row(FIELD_DOC_NUMBER).ToString))
-					Dim supplierCode As String = dr.Row.Item(FIELD_NISA_CODE).ToString.Trim()
+					lineView.RowFilter = String.Format("F2='D' and F1='{0}' and F3='{1}' and F4='{2}'", EscapeSqlValue(headerRow.Row(FIELD_DOC_TYPE).ToString), EscapeSqlValue(headerRow.Row(FIELD_SHOP_CODE).ToString), EscapeSqlValue(headerRow.Row(FIELD_DOC_NUMBER).ToString))
+					Dim supplierCode As String = headerRow.Row.Item(FIELD_NISA_CODE).ToString.Trim()
 
-					Dim oInvoice As InvoiceCredit = CreateInvoiceCreditHeader(supplierCode, dr.Row)
-					For Each lineDR As DataRowView In dv
-						AppendInvoiceLineItem(oInvoice, lineDR.Row)
+					Dim oInvoice As InvoiceCredit = CreateInvoiceCreditHeader(supplierCode, headerRow.Row)
+					For Each lineRow As DataRowView In lineView
+						AppendInvoiceLineItem(oInvoice, lineRow.Row)
 					Next
 
 					' RecalculateTotals runs after every line is added, which replaces the
@@ -170,10 +170,10 @@ Public Class NISAImportManager
 				Catch ex As Exception
 					DataServer.Rollback()
 					' The row index is zero-based within the whole table.
-					AppendSuppInvoiceException(New SuppInvoiceMangerException(dr.Row.Table.Rows.IndexOf(dr.Row), CStr(dr.Row.Item(FIELD_NISA_CODE)), CStr(dr.Row.Item(FIELD_DOC_NUMBER)), ex))
+					AppendSuppInvoiceException(New SuppInvoiceMangerException(headerRow.Row.Table.Rows.IndexOf(headerRow.Row), CStr(headerRow.Row.Item(FIELD_NISA_CODE)), CStr(headerRow.Row.Item(FIELD_DOC_NUMBER)), ex))
 				End Try
 
-				RaiseStepProcessEvent(e, i + 1, dvd.Count)
+				RaiseStepProcessEvent(e, i + 1, headerView.Count)
 			Next
 
 			RaiseStepEndEvent(e)
@@ -304,12 +304,12 @@ Public Class NISAImportManager
 
 	Private Sub AppendInvoiceLineItem(oInvoice As InvoiceCredit, row As DataRow)
 		Try
-			Dim line As InvoiceCreditLine = CType(oInvoice.Lines.AddNew, InvoiceCreditLine)
+			Dim line As InvoiceCreditLine = oInvoice.Lines.AddNew()
 
 			line.FCInvoiceCreditID = oInvoice.FCInvoiceCreditID
-			Dim pStockItem As StockItem = GetStockItem(oInvoice.FCSupplierCode, row)
-			If pStockItem IsNot Nothing Then
-				line.FCStockItemID = pStockItem.FCStockItemID
+			Dim stockItem As StockItem = GetStockItem(oInvoice.FCSupplierCode, row)
+			If stockItem IsNot Nothing Then
+				line.FCStockItemID = stockItem.FCStockItemID
 			Else
 				line.FCStockItemID = 0
 			End If
@@ -345,56 +345,56 @@ Public Class NISAImportManager
 	''' is tried. If nothing matches, a new stock item is created.
 	''' </summary>
 	Private Function GetStockItem(supplierCode As String, row As DataRow) As StockItem
-		Dim pStockItem As StockItem = Nothing
+		Dim stockItem As StockItem = Nothing
 
 		If String.IsNullOrEmpty(row.Item(FIELD_ITEM_BARCODE).ToString.Trim) Then
 			' ************* NISA File item has no barcode. ***********************
-			If pStockItem Is Nothing Then
-				pStockItem = CType(FindStockItem(CStr(row.Item(FIELD_ITEM_CODE)), supplierCode), StockItem)
+			If stockItem Is Nothing Then
+				stockItem = CType(FindStockItem(CStr(row.Item(FIELD_ITEM_CODE)), supplierCode), StockItem)
 			End If
 
-			If pStockItem Is Nothing Then
-				pStockItem = CType(FindStockItemBySupplierCode(CStr(row.Item(FIELD_ITEM_CODE)), supplierCode), StockItem)
+			If stockItem Is Nothing Then
+				stockItem = CType(FindStockItemBySupplierCode(CStr(row.Item(FIELD_ITEM_CODE)), supplierCode), StockItem)
 			End If
 
-			If pStockItem Is Nothing Then
-				pStockItem = CType(FindStockItem(CStr(row.Item(FIELD_ITEM_CODE))), StockItem)
+			If stockItem Is Nothing Then
+				stockItem = CType(FindStockItem(CStr(row.Item(FIELD_ITEM_CODE))), StockItem)
 			End If
 
-			If pStockItem Is Nothing Then
-				pStockItem = CType(FindStockItemBySupplierCode(CStr(row.Item(FIELD_ITEM_CODE))), StockItem)
+			If stockItem Is Nothing Then
+				stockItem = CType(FindStockItemBySupplierCode(CStr(row.Item(FIELD_ITEM_CODE))), StockItem)
 			End If
 
 		Else
 			' ************* NISA File item has a barcode. ***********************
-			pStockItem = CType(FindStockItemByBarCode(row.Item(FIELD_ITEM_BARCODE).ToString.Trim), StockItem)
+			stockItem = CType(FindStockItemByBarCode(row.Item(FIELD_ITEM_BARCODE).ToString.Trim), StockItem)
 
 		End If
 
-		If pStockItem Is Nothing Then
-			pStockItem = CType(AddStockItem(supplierCode, row), StockItem)
+		If stockItem Is Nothing Then
+			stockItem = CType(AddStockItem(supplierCode, row), StockItem)
 		Else
 			' An existing barcode is never overwritten. The raw file value is stored here,
 			' while AddStockItem stores it after ClearBarCode and DropLeadingZeroes.
-			If String.IsNullOrEmpty(pStockItem.BarCode) Then
-				pStockItem.BarCode = CStr(row.Item(FIELD_ITEM_BARCODE))
-				pStockItem.Update()
+			If String.IsNullOrEmpty(stockItem.BarCode) Then
+				stockItem.BarCode = CStr(row.Item(FIELD_ITEM_BARCODE))
+				stockItem.Update()
 			End If
 
 			' The nominal account is fetched, or created, even when the item already has one.
 			Dim nominal As NominalAccount = GetNominalMapping(CStr(row.Item(FIELD_DEPARTMENT)), CStr(row.Item(FIELD_SUB_DEPARTMENT)))
-			If pStockItem.FCNominalAccountID = 0 Then
-				pStockItem.FCNominalAccountID = nominal.FCNominalAccountID
-				pStockItem.Update()
+			If stockItem.FCNominalAccountID = 0 Then
+				stockItem.FCNominalAccountID = nominal.FCNominalAccountID
+				stockItem.Update()
 			End If
 
 			' If the existing FC Stock Item has a different nominal account then we reflect this in the "StockItemConfirmation" table.
-			If pStockItem.FCNominalAccountID <> nominal.FCNominalAccountID Then
-				AddStockItemConfirmationChangedItem(FCStockItemConfirmationSourceEnum.IntegrationFile, FCStockItemConfirmationActionEnum.StockItemChanged, nominal, pStockItem, row.Table.Rows.IndexOf(row) + 1)
+			If stockItem.FCNominalAccountID <> nominal.FCNominalAccountID Then
+				AddStockItemConfirmationChangedItem(FCStockItemConfirmationSourceEnum.IntegrationFile, FCStockItemConfirmationActionEnum.StockItemChanged, nominal, stockItem, row.Table.Rows.IndexOf(row) + 1)
 			End If
 		End If
 
-		Return pStockItem
+		Return stockItem
 	End Function
 
 	Private Function FindStockItemByBarCode(itemBarcode As String) As Object
@@ -403,7 +403,7 @@ Public Class NISAImportManager
 		itemBarcode = Connect.DTS.Component.DropLeadingZeroes(Connect.DTS.Component.ClearBarCode(itemBarcode))
 
 		Dim sqlBuilder As New StringBuilder()
-		sqlBuilder.AppendLine(String.Format("select    *"))
+		sqlBuilder.AppendLine("select    *")
 		sqlBuilder.AppendLine(String.Format("from      {0}", "[FCStockItem2]"))
 		sqlBuilder.AppendLine(String.Format("where     {0} = {1}", "CompanyID", Connect.Franchise.Component.ActiveCompany.CompanyID))
 		sqlBuilder.AppendLine(String.Format("and       {0} = '{1}'", "BarCode", EscapeSqlValue(itemBarcode)))
@@ -412,9 +412,7 @@ Public Class NISAImportManager
 		If (oItems.LoadBySQL(sqlBuilder.ToString())) Then
 			' When several items match, the first loaded row is taken. The query has no ORDER
 			' BY.
-			Dim foundItem As StockItem = oItems(0)
-
-			Return foundItem
+			Return oItems(0)
 		End If
 
 		Return Nothing
@@ -422,7 +420,7 @@ Public Class NISAImportManager
 
 	Private Function FindStockItem(itemCode As String, Optional supplierCode As String = "") As Object
 		Dim sqlBuilder As New StringBuilder()
-		sqlBuilder.AppendLine(String.Format("select    *"))
+		sqlBuilder.AppendLine("select    *")
 		sqlBuilder.AppendLine(String.Format("from      {0}", "[FCStockItem2]"))
 		sqlBuilder.AppendLine(String.Format("where     {0} = {1}", "CompanyID", Connect.Franchise.Component.ActiveCompany.CompanyID))
 		sqlBuilder.AppendLine(String.Format("and       {0} = '{1}'", "ItemCode", EscapeSqlValue(itemCode)))
@@ -432,9 +430,7 @@ Public Class NISAImportManager
 
 		Dim oItems As New StockItems()
 		If (oItems.LoadBySQL(sqlBuilder.ToString())) Then
-			Dim foundItem As StockItem = oItems(0)
-
-			Return foundItem
+			Return oItems(0)
 		End If
 
 		Return Nothing
@@ -442,7 +438,7 @@ Public Class NISAImportManager
 
 	Private Function FindStockItemBySupplierCode(itemCode As String, Optional supplierCode As String = "") As Object
 		Dim sqlBuilder As New StringBuilder()
-		sqlBuilder.AppendLine(String.Format("select    *"))
+		sqlBuilder.AppendLine("select    *")
 		sqlBuilder.AppendLine(String.Format("from      {0}", "[FCStockItem2]"))
 		sqlBuilder.AppendLine(String.Format("where     {0} = {1}", "CompanyID", Connect.Franchise.Component.ActiveCompany.CompanyID))
 		sqlBuilder.AppendLine(String.Format("and       {0} = '{1}'", "SupplierItemCode", EscapeSqlValue(itemCode)))
@@ -453,16 +449,14 @@ Public Class NISAImportManager
 		Dim oItems As New StockItems()
 
 		If (oItems.LoadBySQL(sqlBuilder.ToString())) Then
-			Dim foundItem As StockItem = oItems(0)
-
-			Return foundItem
+			Return oItems(0)
 		End If
 
 		Return Nothing
 	End Function
 
 	Private Function AddStockItem(supplierCode As String, dataRow As DataRow) As Object
-		Dim stock As StockItem = DirectCast(New StockItems().AddNew, StockItem)
+		Dim stock As StockItem = New StockItems().AddNew()
 
 		stock.CompanyID = Connect.Franchise.Component.ActiveCompany.CompanyID
 		stock.Source = FCStockItemSourceEnum.NISAImportFile
@@ -489,7 +483,7 @@ Public Class NISAImportManager
 		Dim nominal As NominalAccount = NominalAccounts.Fetch(department, subDepartment, String.Empty)
 
 		If nominal Is Nothing Then
-			nominal = DirectCast(New NominalAccounts().AddNew(), NominalAccount)
+			nominal = New NominalAccounts().AddNew()
 
 			nominal.CompanyID = Connect.Franchise.Component.ActiveCompany.CompanyID
 			nominal.IntegrationDepartment = department
@@ -510,13 +504,13 @@ Public Class NISAImportManager
 	Protected Function ValueToDecimal(val As Object) As Decimal
 		Dim retVal As Decimal = 0
 
-		Dim intVal As Object = String.Empty
+		Dim text As Object = String.Empty
 
 		If val IsNot Nothing Then
-			intVal = val.ToString()
+			text = val.ToString()
 		End If
 
-		Decimal.TryParse(intVal, retVal)
+		Decimal.TryParse(text, retVal)
 
 		Return retVal
 	End Function
