@@ -31,23 +31,23 @@ Module Program
         End Try
     End Function
 
-    Private Sub RunJob(ByVal job As String, ByVal a As String())
+    Private Sub RunJob(ByVal job As String, ByVal jobArgs As String())
         Select Case job
             Case "ImportVALVIDORFile"
-                Report(Component.ImportVALVIDORFile(a(0), a(1), Date.Parse(a(2)), Supplier(a(3))))
+                Report(Component.ImportVALVIDORFile(jobArgs(0), jobArgs(1), Date.Parse(jobArgs(2)), Supplier(jobArgs(3))))
             Case "ImportBelritixWarehouseFile"
-                Report(Component.ImportBelritixWarehouseFile(a(0), a(1), Date.Parse(a(2)), Supplier(a(3))))
+                Report(Component.ImportBelritixWarehouseFile(jobArgs(0), jobArgs(1), Date.Parse(jobArgs(2)), Supplier(jobArgs(3))))
             Case "ImportVALVIDORDeliveryFile"
-                Component.ImportVALVIDORDeliveryFile(a)
+                Component.ImportVALVIDORDeliveryFile(jobArgs)
             Case "ImportMelrirelFiles"
-                Report(Component.ImportMelrirelFiles(a(0), Supplier(a(1))))
+                Report(Component.ImportMelrirelFiles(jobArgs(0), Supplier(jobArgs(1))))
             Case "ImportMelrirelFile"
-                Report(Component.ImportMelrirelFile(a(0), Supplier(a(1))))
+                Report(Component.ImportMelrirelFile(jobArgs(0), Supplier(jobArgs(1))))
             Case "GetEDISupplierFromFile"
-                Dim found As EDISupplier = Component.GetEDISupplierFromFile(a(0))
+                Dim found As EDISupplier = Component.GetEDISupplierFromFile(jobArgs(0))
                 Console.WriteLine(If(found Is Nothing, "(no EDI supplier)", found.FCEDISupplierCode))
             Case "EDIFileImportCollection"
-                For Each item As EDIFileImport In New EDIFileImportCollection(a(0))
+                For Each item As EDIFileImport In New EDIFileImportCollection(jobArgs(0))
                     Console.WriteLine("{0}" & vbTab & "{1}" & vbTab & "{2}" & vbTab & "{3}", IO.Path.GetFileName(item.FileName), item.EDISupplierCode, item.InvoiceNumber, item.StatusString)
                 Next
             Case "ImportPurchaseOrders" : Component.ImportPurchaseOrders()

@@ -14,8 +14,8 @@ Public Class ErrorAndWarningViewerForm
 
     SetFormText()
     
-    gridWarnings.InitalizeControl(DirectCast(ParameterInfo, PersistentObjects.PersistentFCParameter).ExportPath)
-    gridErrors.InitalizeControl(DirectCast(ParameterInfo, PersistentObjects.PersistentFCParameter).ExportPath)
+    gridWarnings.InitalizeControl(ParameterInfo.ExportPath)
+    gridErrors.InitalizeControl(ParameterInfo.ExportPath)
 
     gridWarnings.Title = "The below warnings were generated during processing"
     gridErrors.Title = "The below errors were generated during processing"
@@ -39,39 +39,39 @@ Public Class ErrorAndWarningViewerForm
   End Sub
 
   Private Sub SetFormText()
-    Dim pType As String
+    Dim processName As String
 
     Select Case _importManager.ImportType
 
       Case ManagerBase.ImportTypeEnumX.SupplierInvoice
 
-        pType = String.Format("{0} File Import", IntegratedSupplierSystemName)
+        processName = String.Format("{0} File Import", IntegratedSupplierSystemName)
 
       Case ManagerBase.ImportTypeEnumX.SupplierDelivery
 
-        pType = String.Format("{0} Delivery File Import", IntegratedSupplierSystemName)
+        processName = String.Format("{0} Delivery File Import", IntegratedSupplierSystemName)
 
       Case ManagerBase.ImportTypeEnumX.SupplierAccounts
 
-        pType = String.Format("{0} Supplier Account Import", IntegratedTillSystemName)
+        processName = String.Format("{0} Supplier Account Import", IntegratedTillSystemName)
 
       Case ManagerBase.ImportTypeEnumX.ShopDelivery
 
-        pType = String.Format("{0} Delivery Details Import", IntegratedTillSystemName)
+        processName = String.Format("{0} Delivery Details Import", IntegratedTillSystemName)
 
       Case ManagerBase.ImportTypeEnumX.ShopPurchaseInvoice
 
-        pType = String.Format("{0} Purchase Invoice Details Import", IntegratedTillSystemName)
+        processName = String.Format("{0} Purchase Invoice Details Import", IntegratedTillSystemName)
 
       Case ManagerBase.ImportTypeEnumX.StockItems
 
-        pType = String.Format("{0} Stock Item Details Import", IntegratedTillSystemName)
+        processName = String.Format("{0} Stock Item Details Import", IntegratedTillSystemName)
 
       Case ManagerBase.ImportTypeEnumX.PriceHistory
 
-        pType = String.Format("{0} Price History Details", IntegratedTillSystemName)
+        processName = String.Format("{0} Price History Details", IntegratedTillSystemName)
 
-      ' Exits before the final assignment, so pType is always set when that line runs.
+      ' Exits before the final assignment, so processName is always set when that line runs.
       Case Else
 
         Text = "Error / Warnings Report"
@@ -79,26 +79,22 @@ Public Class ErrorAndWarningViewerForm
 
     End Select
 
-    Text = String.Format("Process: {0} - Error / Warnings Report", pType)
+    Text = String.Format("Process: {0} - Error / Warnings Report", processName)
   End Sub
 
-  Private Sub InitializeGrid(ByVal xGrid As RALNONOGridBase, ByVal ds As Object)
-    Dim thisGrid As RALNONOGridBase
-
-    thisGrid = xGrid
-
-    thisGrid.DataSource = ds
+  Private Sub InitializeGrid(ByVal grid As RALNONOGridBase, ByVal dataSource As Object)
+    grid.DataSource = dataSource
 
     'apply gridstylesheet to control
-    thisGrid.ApplyVisualStyleSheet1()
+    grid.ApplyVisualStyleSheet1()
     ' Only the columns shown below stay visible. FileLineNumber appears only when the data source
     ' has that column.
-    thisGrid.HideAllColumns()
+    grid.HideAllColumns()
 
-    thisGrid.ReadOnly = True
+    grid.ReadOnly = True
 
-    If thisGrid.HasColumn("FileLineNumber") Then
-      thisGrid.ShowColumn("FileLineNumber", 0, "Line", 30)
+    If grid.HasColumn("FileLineNumber") Then
+      grid.ShowColumn("FileLineNumber", 0, "Line", 30)
     End If
 
     Dim supplierHeader As String
@@ -135,24 +131,22 @@ Public Class ErrorAndWarningViewerForm
         documentHeader = String.Empty
     End Select
 
-    thisGrid.ShowColumn("SupplierCode", 1, supplierHeader, 120)
-    thisGrid.ShowColumn("DocumentNumber", 2, documentHeader, 180)
-    thisGrid.ShowColumn("Message", 3, "Message", 300)
+    grid.ShowColumn("SupplierCode", 1, supplierHeader, 120)
+    grid.ShowColumn("DocumentNumber", 2, documentHeader, 180)
+    grid.ShowColumn("Message", 3, "Message", 300)
 
     ' Index 3 is Message, which takes up the remaining width.
-    thisGrid.SpringColumnVisibleIndex = 3
+    grid.SpringColumnVisibleIndex = 3
 
-    Dim w As Integer
+    Dim messageWidth As Integer
 
     ' The Message column only widens and never drops below 300. A fitted width of 420 gives 435,
     ' and a fitted width of 200 keeps it at 300.
-    w = thisGrid.Columns("Message").GetFittedWidth() + 15
+    messageWidth = grid.Columns("Message").GetFittedWidth() + 15
 
-    If w > 300 Then
-      thisGrid.Columns("Message").Width = w
+    If messageWidth > 300 Then
+      grid.Columns("Message").Width = messageWidth
     End If
-
-    thisGrid = Nothing
 
   End Sub
 
@@ -168,7 +162,7 @@ Public Class ErrorAndWarningViewerForm
 
       Dim thisGrid As RALNONOGridBase
       Dim currentRow As Xceed.Grid.DataRow
-      Dim dts As DTSException
+      Dim selectedException As DTSException
 
       thisGrid = CType(sender, RALNONOGridBase)
       ' Double-clicks on header or group rows are ignored. Exit Sub still runs Finally, so the
@@ -177,10 +171,10 @@ Public Class ErrorAndWarningViewerForm
 
       currentRow = CType(thisGrid.CurrentRow, Xceed.Grid.DataRow)
 
-      dts = CType(currentRow.SourceObject, DTSException)
+      selectedException = CType(currentRow.SourceObject, DTSException)
 
       Dim frm As New ErrorDetailsForm
-      frm.InitializeForm(dts)
+      frm.InitializeForm(selectedException)
       frm.ShowDialog()
       frm.Dispose()
 

@@ -2,12 +2,12 @@ Imports Obtaza.Connect.Common
 
 Public Class ErrorDetailsForm
 
-  Public Sub InitializeForm(ByVal dtsExWrn As DTSException)
+  Public Sub InitializeForm(ByVal exceptionOrWarning As DTSException)
     MyBase.InitializeForm(RALNONOModules.DirectToStock)
 
     ' This is an exact type check, so a subclass of DTSWarning is shown with the error title and
     ' icon.
-    If dtsExWrn.GetType Is GetType(DTSWarning) Then
+    If exceptionOrWarning.GetType Is GetType(DTSWarning) Then
       Me.Text = "DTS Warning Details"
       RalnonoMessagePanel1.MessageTitle = "Warning Details"
       RalnonoMessagePanel1.Image = My.Resources.Symbol_Exclamation.ToBitmap
@@ -17,8 +17,8 @@ Public Class ErrorDetailsForm
       RalnonoMessagePanel1.Image = My.Resources.Symbol_Error.ToBitmap
     End If
 
-    RalnonoMessagePanel1.MessageDescription = String.Format("Supplier A/C: {0} - Doc. No.: {1}", dtsExWrn.SupplierCode, dtsExWrn.DocumentNumber)
-    TextBox1.Text = dtsExWrn.Message
+    RalnonoMessagePanel1.MessageDescription = String.Format("Supplier A/C: {0} - Doc. No.: {1}", exceptionOrWarning.SupplierCode, exceptionOrWarning.DocumentNumber)
+    TextBox1.Text = exceptionOrWarning.Message
   End Sub
 
 End Class

@@ -8,16 +8,12 @@ Namespace Xceed.Grid
     Public MustInherit Class Row
         Implements ISupportInitialize
 
-        Private _initializing As Boolean
-
         Public Property Visible As Boolean = True
 
         Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-            _initializing = True
         End Sub
 
         Public Sub EndInit() Implements ISupportInitialize.EndInit
-            _initializing = False
         End Sub
 
     End Class
